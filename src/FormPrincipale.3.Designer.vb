@@ -1,0 +1,62 @@
+Partial Class FormPrincipale
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents colNomePc As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents colNomeAmichevole As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents colPercorsoUncPostazione As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents colSfogliaPercorso As System.Windows.Forms.DataGridViewButtonColumn
+    Friend WithEvents colDataModifica As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents btnAggiungiPostazioneCorrente As System.Windows.Forms.Button
+    Friend WithEvents btnAggiungiPostazioneVuota As System.Windows.Forms.Button
+    Friend WithEvents btnRimuoviPostazione As System.Windows.Forms.Button
+    Friend WithEvents btnSalvaPostazioni As System.Windows.Forms.Button
+    Friend WithEvents btnRicaricaPostazioni As System.Windows.Forms.Button
+    Friend WithEvents lblIntervalloScansione As System.Windows.Forms.Label
+    Friend WithEvents numIntervalloScansione As System.Windows.Forms.NumericUpDown
+    Friend WithEvents lblIntervalloHint As System.Windows.Forms.Label
+    Friend WithEvents lblGiorniAgente As System.Windows.Forms.Label
+    Friend WithEvents numGiorniAgente As System.Windows.Forms.NumericUpDown
+    Friend WithEvents lblGiorniAgenteHint As System.Windows.Forms.Label
+    Friend WithEvents groupMySql As System.Windows.Forms.GroupBox
+    Friend WithEvents lblMySqlHost As System.Windows.Forms.Label
+    Friend WithEvents txtMySqlHost As System.Windows.Forms.TextBox
+    Friend WithEvents lblMySqlPort As System.Windows.Forms.Label
+    Friend WithEvents numMySqlPort As System.Windows.Forms.NumericUpDown
+    Friend WithEvents lblMySqlDatabase As System.Windows.Forms.Label
+    Friend WithEvents txtMySqlDatabase As System.Windows.Forms.TextBox
+    Friend WithEvents lblMySqlUtente As System.Windows.Forms.Label
+    Friend WithEvents txtMySqlUtente As System.Windows.Forms.TextBox
+    Friend WithEvents lblMySqlPassword As System.Windows.Forms.Label
+    Friend WithEvents txtMySqlPassword As System.Windows.Forms.TextBox
+    Friend WithEvents chkMostraPasswordMySql As System.Windows.Forms.CheckBox
+    Friend WithEvents lblStatoPasswordMySql As System.Windows.Forms.Label
+    Friend WithEvents btnTestConnessioneMySql As System.Windows.Forms.Button
+    Friend WithEvents btnInizializzaDatabase As System.Windows.Forms.Button
+    Friend WithEvents indMySql As System.Windows.Forms.Panel
+    Friend WithEvents btnVerificaConfigurazione As System.Windows.Forms.Button
+    Friend WithEvents btnSalvaConfigurazione As System.Windows.Forms.Button
+    Friend WithEvents pannelloFiltroBackup As System.Windows.Forms.Panel
+    Friend WithEvents lblMesiFiltroBackup As System.Windows.Forms.Label
+    Friend WithEvents numMesiFiltroBackup As System.Windows.Forms.NumericUpDown
+    Friend WithEvents btnScansiona As System.Windows.Forms.Button
+    Friend WithEvents btnSelezionaTutto As System.Windows.Forms.Button
+    Friend WithEvents btnDeselezionaTutto As System.Windows.Forms.Button
+    Friend WithEvents lblConteggio As System.Windows.Forms.Label
+    Friend WithEvents grigliaCommesse As System.Windows.Forms.DataGridView
+    Friend WithEvents colSelezionata As System.Windows.Forms.DataGridViewCheckBoxColumn
+    Friend WithEvents colNomeCommessa As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents colSottoCartelleBackup As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents colNomeZonaBackup As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents colDimensione As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents colUltimaModifica As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents pannelloEsecuzione As System.Windows.Forms.Panel
+    Friend WithEvents btnAvviaCompressione As System.Windows.Forms.Button
+    Friend WithEvents barraAvanzamento As System.Windows.Forms.ProgressBar
+    Friend WithEvents lblPercentuale As System.Windows.Forms.Label
+    Friend WithEvents lblOperazioneCorrente As System.Windows.Forms.Label
+    Friend WithEvents txtLog As System.Windows.Forms.TextBox
+    Friend WithEvents vistaWebCopiaZone As Microsoft.Web.WebView2.WinForms.WebView2
+    Friend WithEvents pannelloStatoCopiaZone As System.Windows.Forms.Panel
+    Friend WithEvents lblStatoCopiaZone As System.Windows.Forms.Label
+
+End Class
