@@ -82,4 +82,18 @@ Partial Public Class FormPrincipale
             scansioneZoneInCorso = False
         End Try
     End Function
+
+    ''' <summary>
+    ''' Avanzamento della scansione zone (commesse fatte, totale), chiamabile da qualsiasi thread:
+    ''' aggiorna la barra di stato e lo inoltra alla pagina Copia Zone.
+    ''' </summary>
+    Private Async Sub AggiornaProgressoScansione(fatte As Integer, totale As Integer)
+        If Me.InvokeRequired Then
+            Me.BeginInvoke(New Action(Of Integer, Integer)(AddressOf AggiornaProgressoScansione), fatte, totale)
+            Return
+        End If
+        Dim testo As String = $"Indice zone: scansione {fatte}/{totale} commesse..."
+        lblStatoScansioneZone.Text = testo
+        Await InviaAlBrowser(M10_PonteJavaScript.CodificaAvanzamentoScansione(testo))
+    End Sub
 End Class

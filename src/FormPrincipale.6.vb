@@ -189,6 +189,91 @@ Partial Public Class FormPrincipale
         btnScansiona_Click(Nothing, EventArgs.Empty)
     End Sub
 
+    ''' <summary>Esito della compressione di una zona (tutti i tentativi).</summary>
+    Friend Class EsitoBackupZona
+        Public Property Successo As Boolean
+        Public Property Messaggio As String
+        Public Property TentativiEseguiti As Integer
+    End Class
+
+    ''' <summary>
+    ''' Comprime una zona con fino a TentativiSuErrore tentativi: archivio 7z in
+    ''' CartellaTemporaneaLocale, test, hash, copia verificata a destinazione (accanto alla zona
+    ''' o in CartellaDestinazioneCompressi\commessa\sotto-cartelle\), poi cancella l'archivio
+    ''' locale e, se richiesto, la cartella zona. Chiude con una riga in log_backup.
+    ''' </summary>
+    Private Async Function EseguiComprimiZona(zona As ZonaArchiviabile) As Task(Of EsitoBackupZona)
+        Dim esito As New EsitoBackupZona With {.Successo = False, .Messaggio = ""}
+        Dim cronometro As Stopwatch = Stopwatch.StartNew()
+        Dim cartellaDestinazione As String
+        If ComprimiInStessaLocazione Then
+            cartellaDestinazione = Path.GetDirectoryName(zona.PercorsoCompleto)
+        Else
+            cartellaDestinazione = Path.Combine(CartellaDestinazioneCompressi, zona.NomeCommessa,
+                                                zona.SottoCartelle.Replace("/"c, Path.DirectorySeparatorChar))
+        End If
+        Dim archivioLocale As String = Path.Combine(CartellaTemporaneaLocale, zona.NomeZona & ".7z")
+        Dim archivioDestinazione As String = ""
+
+        Do While Not esito.Successo AndAlso esito.TentativiEseguiti < TentativiSuErrore
+            esito.TentativiEseguiti += 1
+            AccodaLogSicuro("Zona " & zona.PercorsoRelativo & ": tentativo " & esito.TentativiEseguiti.ToString() & " di " & TentativiSuErrore.ToString())
+            ' Un archivio rimasto da un tentativo precedente verrebbe aggiornato da 7z invece che ricreato.
+            M15_BackupRicorrente.PuliziaArchivioLocale(archivioLocale)
+            esito.Messaggio = ComprimiECopiaZona(zona, archivioLocale, cartellaDestinazione, archivioDestinazione)
+            esito.Successo = (esito.Messaggio.Length = 0)
+            If Not esito.Successo Then AccodaLogSicuro("ERRORE: " & esito.Messaggio)
+            M15_BackupRicorrente.PuliziaArchivioLocale(archivioLocale)
+        Loop
+
+        If esito.Successo Then
+            esito.Messaggio = "Archivio verificato: " & archivioDestinazione
+            If CancellaCartellaCompressa Then
+                Try
+                    Directory.Delete(zona.PercorsoCompleto, True)
+                    AccodaLogSicuro("Cartella zona originale rimossa: " & zona.PercorsoCompleto)
+                Catch ex As Exception
+                    esito.Messaggio &= " (cartella zona non rimossa: " & ex.Message & ")"
+                    AccodaLogSicuro("Impossibile rimuovere la cartella zona: " & ex.Message)
+                End Try
+            End If
+        End If
+
+        Await M08_DatabaseZone.InserisciLogBackup(zona.NomeCommessa, zona.PercorsoRelativo, zona.NomeZona,
+                                                  If(esito.Successo, "ok", "errore"), esito.Messaggio,
+                                                  archivioDestinazione, cronometro.ElapsedMilliseconds)
+        Return esito
+    End Function
+
+    ''' <summary>
+    ''' Un tentativo: crea, testa, calcola l'hash e copia con verifica ogni volume. Restituisce ""
+    ''' se tutto e' andato bene, altrimenti il motivo dell'errore.
+    ''' </summary>
+    Private Function ComprimiECopiaZona(zona As ZonaArchiviabile, archivioLocale As String,
+                                        cartellaDestinazione As String, ByRef archivioDestinazione As String) As String
+        Dim esito7z = CreaArchivio(archivioLocale, zona.PercorsoCompleto, CartellaProgetti,
+                                   AddressOf AccodaLogSicuro, AddressOf AggiornaAvanzamentoSicuro)
+        If Not esito7z.Successo Then Return "Compressione fallita: " & esito7z.Messaggio
+
+        ' Con SplitVolumi 7-Zip scrive NOME.7z.001, .002 ...: si testa il primo volume.
+        Dim volumi As String() = {archivioLocale}
+        If Not String.IsNullOrWhiteSpace(SplitVolumi) Then
+            volumi = Directory.GetFiles(CartellaTemporaneaLocale, Path.GetFileName(archivioLocale) & ".*").OrderBy(Function(v) v).ToArray()
+            If volumi.Length = 0 Then Return "Nessun volume creato per " & archivioLocale
+        End If
+        Dim esitoTest = TestaArchivio(volumi(0), AddressOf AccodaLogSicuro)
+        If Not esitoTest.Successo Then Return "Test archivio fallito: " & esitoTest.Messaggio
+
+        For Each volume In volumi
+            Dim hash As String = CalcolaSha256(volume)
+            If Not CopiaConVerifica(volume, Path.Combine(cartellaDestinazione, Path.GetFileName(volume)), hash, AddressOf AccodaLogSicuro) Then
+                Return "Copia con verifica hash fallita: " & Path.GetFileName(volume)
+            End If
+        Next
+        archivioDestinazione = Path.Combine(cartellaDestinazione, Path.GetFileName(volumi(0)))
+        Return ""
+    End Function
+
 #End Region
 
 #End Region

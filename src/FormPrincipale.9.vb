@@ -44,8 +44,8 @@ Partial Public Class FormPrincipale
         Dim esito As EsitoSpostamento
         Try
 
-            esito = Await Task.Run(Function() SpostaZona(richiesta.RemotePath, richiesta.Ors,
-                                                           AddressOf InviaAvanzamentoSpostamento))
+            esito = Await Task.Run(Function() EseguiSpostamento(richiesta, AddressOf AccodaLogAgenteSicuro,
+                                                                  AddressOf InviaAvanzamentoSpostamentoSicuro))
             Await InviaAlBrowser(CodificaEsitoSpostamento(esito))
             lblStatoCopiaZone.Text = If(esito.Successo,
                 "  Spostamento OK: " & esito.FileCopiati.ToString & " file copiati, " & esito.FileSuperstiti.ToString & " superstiti.",
@@ -136,7 +136,7 @@ Partial Public Class FormPrincipale
         Try
 
             lblStatoBackupRicorrente.Text = "Backup in corso (vedi servizio_*.log per i dettagli)..."
-            Dim esito = Await Task.Run(AddressOf EseguiCicloBackupRicorrente)
+            Dim esito = Await Task.Run(Function() EseguiCicloNotturno(AddressOf AccodaLogBackupRicorrente))
             lblStatoBackupRicorrente.Text = esito.Messaggio
             ' A failure while reloading the list is reported as an error even though the backup
             ' already ran.

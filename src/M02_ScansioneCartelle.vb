@@ -160,9 +160,9 @@ Public Module M02_ScansioneCartelle
     ''' root comes back unchanged, still with backslashes.
     ''' </summary>
     Private Function CalcolaPercorsoRelativo(radice As String, completo As String) As String
-        Dim radiceNorm = radice.TrimEnd("\"c) & "\"
+        Dim radiceNorm = radice.TrimEnd(IO.Path.DirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
         If completo.StartsWith(radiceNorm, StringComparison.OrdinalIgnoreCase) Then
-            Return completo.Substring(radiceNorm.Length).Replace("\"c, "/"c)
+            Return completo.Substring(radiceNorm.Length).Replace(IO.Path.DirectorySeparatorChar, "/"c)
         End If
         Return completo
     End Function

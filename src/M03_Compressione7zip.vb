@@ -65,9 +65,9 @@ Public Module M03_Compressione7zip
     ''' </summary>
     Private Function CalcolaRelativo(radice As String, completo As String) As String
         If String.IsNullOrEmpty(radice) Then Return completo
-        Dim radiceNorm = radice.TrimEnd("\"c) & "\"
+        Dim radiceNorm = radice.TrimEnd(IO.Path.DirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
         If completo.StartsWith(radiceNorm, StringComparison.OrdinalIgnoreCase) Then
-            Return completo.Substring(radiceNorm.Length).TrimEnd("\"c)
+            Return completo.Substring(radiceNorm.Length).TrimEnd(IO.Path.DirectorySeparatorChar)
         End If
         Return completo
     End Function

@@ -91,9 +91,9 @@ Public Module M09_ScansioneZone
         ' Adding exactly one trailing backslash makes the root match whether or not it was
         ' configured with one. A path outside the root is returned whole, with its backslashes
         ' unchanged.
-        Dim radiceNorm As String = radice.TrimEnd("\"c) & "\"
+        Dim radiceNorm As String = radice.TrimEnd(IO.Path.DirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
         If completo.StartsWith(radiceNorm, StringComparison.OrdinalIgnoreCase) Then
-            Return completo.Substring(radiceNorm.Length).Replace("\"c, "/"c)
+            Return completo.Substring(radiceNorm.Length).Replace(IO.Path.DirectorySeparatorChar, "/"c)
         End If
         Return completo
     End Function

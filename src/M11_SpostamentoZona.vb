@@ -283,7 +283,7 @@ Public Module M11_SpostamentoZona
             If Not String.IsNullOrEmpty(richiesta.PercorsoRelativo) Then
                 ' Splits on "/" only: "J100/Piano1/ZonaA" gives "ZonaA", a trailing slash gives
                 ' "", and a backslash path is kept whole.
-                Dim segmenti = richiesta.PercorsoRelativo.Split("/"c, StringSplitOptions.None)
+                Dim segmenti = richiesta.PercorsoRelativo.Split({"/"c}, StringSplitOptions.None)
                 If segmenti.Length > 0 Then nomeSottocartella = segmenti(segmenti.Length - 1)
             End If
 
@@ -343,8 +343,8 @@ Public Module M11_SpostamentoZona
             ' Appending a trailing backslash to both sides stops "\\srv\zone" from matching
             ' "\\srv\zone2" and lets a path equal to the base count as inside. An empty value
             ' resolves to the current directory.
-            Dim baseCompleta As String = Path.GetFullPath(If(String.IsNullOrEmpty(base), ".", base)).TrimEnd("\"c) & "\"
-            Dim percorsoCompleto As String = Path.GetFullPath(If(String.IsNullOrEmpty(percorso), ".", percorso)).TrimEnd("\"c) & "\"
+            Dim baseCompleta As String = Path.GetFullPath(If(String.IsNullOrEmpty(base), ".", base)).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
+            Dim percorsoCompleto As String = Path.GetFullPath(If(String.IsNullOrEmpty(percorso), ".", percorso)).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
             Return percorsoCompleto.StartsWith(baseCompleta, StringComparison.OrdinalIgnoreCase)
         Catch
             ' Any path GetFullPath cannot parse (invalid characters, bad format) is treated as
@@ -355,7 +355,7 @@ Public Module M11_SpostamentoZona
 
     ' Percorso relativo al percorso-radice, normalizzato con backslash.
     Private Function CalcolaPercorsoRelativo(radice As String, completo As String) As String
-        Dim radiceNorm As String = radice.TrimEnd("\"c) & "\"
+        Dim radiceNorm As String = radice.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
 
         If completo.StartsWith(radiceNorm, StringComparison.OrdinalIgnoreCase) Then
             Return completo.Substring(radiceNorm.Length)

@@ -522,7 +522,7 @@ Public Module M15_BackupRicorrente
     ''' ma hash diverso dopo la copia". Non tocca null'altro nella cartella
     ''' temporanea locale.
     ''' </summary>
-    Private Sub PuliziaArchivioLocale(archivio As String)
+    Public Sub PuliziaArchivioLocale(archivio As String)
         Try
             Dim dir As String = IO.Path.GetDirectoryName(archivio)
             Dim prefisso As String = IO.Path.GetFileName(archivio)
@@ -562,9 +562,9 @@ Public Module M15_BackupRicorrente
     Private Function CalcolaPercorsoRelativo(radice As String, completo As String) As String
         ' The trailing backslash stops a root like C:\Work from matching C:\Work2\... For example,
         ' C:\Work\111\222 becomes "111/222".
-        Dim radPulita As String = radice.TrimEnd("\"c) & "\"
+        Dim radPulita As String = radice.TrimEnd(IO.Path.DirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
         If completo.StartsWith(radPulita, StringComparison.OrdinalIgnoreCase) Then
-            Dim rel As String = completo.Substring(radPulita.Length).Replace("\"c, "/"c)
+            Dim rel As String = completo.Substring(radPulita.Length).Replace(IO.Path.DirectorySeparatorChar, "/"c)
             Return rel
         End If
         Return completo

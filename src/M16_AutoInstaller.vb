@@ -51,9 +51,9 @@ Public Module M16_AutoInstaller
     ''' <summary>Percorso dell'eseguibile in cui gira il processo corrente.</summary>
     Public Function PercorsoExeCorrente() As String
         Try
-            ' ProcessPath can be null or empty. In that case the main module of the process is
-            ' tried next.
-            Dim exeCorrente As String = Environment.ProcessPath
+            ' The entry assembly's location is the exe path on Windows and under Mono. If it is
+            ' empty, the main module of the process is tried next.
+            Dim exeCorrente As String = Reflection.Assembly.GetEntryAssembly().Location
             If Not String.IsNullOrEmpty(exeCorrente) Then
                 Return exeCorrente
             End If

@@ -332,7 +332,7 @@ Public Module M18_AutoUpdate
             Using hc As New HttpClient()
                 hc.Timeout = TimeSpan.FromSeconds(TimeoutFirmware)
                 Dim bytes As Byte() = Await hc.GetByteArrayAsync(UrlFirmware)
-                Await File.WriteAllBytesAsync(percorsoTemp, bytes)
+                File.WriteAllBytes(percorsoTemp, bytes)
             End Using
 
         Catch ex As Exception
