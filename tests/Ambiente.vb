@@ -93,34 +93,68 @@ Public Module Ambiente
         End Using
     End Function
 
-    ''' <summary>
-    ''' Crea il form su un thread STA con il suo ciclo di messaggi, esegue l'azione quando il form
-    ''' e' mostrato e chiude il thread; un'eccezione dell'azione viene rilanciata al test.
-    ''' </summary>
-    Public Sub ConForm(Of T As Form)(crea As Func(Of T), azione As Func(Of T, Task), Optional timeoutSecondi As Integer = 120)
-        Dim errore As Exception = Nothing
-        Dim thread As New Thread(
-            Sub()
-                Dim f As T = crea()
-                AddHandler f.Shown,
-                    Async Sub()
-                        Try
-                            Await azione(f)
-                        Catch ex As Exception
-                            errore = ex
-                        Finally
-                            Application.ExitThread()
-                        End Try
-                    End Sub
-                Application.Run(f)
-                f.Dispose()
-            End Sub)
-        thread.SetApartmentState(ApartmentState.STA)
-        thread.Start()
-        If Not thread.Join(TimeSpan.FromSeconds(timeoutSecondi)) Then
-            Throw New TimeoutException("Il form non ha terminato entro " & timeoutSecondi.ToString() & " s")
+    ' Un solo thread UI (STA, con ciclo di messaggi) per tutto il processo dei test: Mono non
+    ' regge form creati su thread diversi.
+    Private contestoUi As SynchronizationContext
+
+    Private Function ContestoInterfaccia() As SynchronizationContext
+        If contestoUi Is Nothing Then
+            Dim pronto As New ManualResetEventSlim()
+            Dim thread As New Thread(
+                Sub()
+                    SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
+                    contestoUi = SynchronizationContext.Current
+                    pronto.Set()
+                    Application.Run()
+                End Sub) With {.IsBackground = True}
+            thread.SetApartmentState(ApartmentState.STA)
+            thread.Start()
+            pronto.Wait()
         End If
-        If errore IsNot Nothing Then Throw New Exception(errore.Message, errore)
+        Return contestoUi
+    End Function
+
+    ''' <summary>Esegue l'azione sul thread UI e ne attende la fine; un'eccezione viene rilanciata.</summary>
+    Public Sub SuUi(azione As Func(Of Task), Optional timeoutSecondi As Integer = 180)
+        Dim fine As New TaskCompletionSource(Of Boolean)()
+        ContestoInterfaccia().Post(
+            Async Sub(stato)
+                Try
+                    Await azione()
+                    fine.SetResult(True)
+                Catch ex As Exception
+                    fine.SetException(ex)
+                End Try
+            End Sub, Nothing)
+        If Not fine.Task.Wait(TimeSpan.FromSeconds(timeoutSecondi)) Then
+            Throw New TimeoutException("Azione sul thread UI non terminata entro " & timeoutSecondi.ToString() & " s")
+        End If
+    End Sub
+
+    ''' <summary>Crea un oggetto (un form) sul thread UI.</summary>
+    Public Function CreaSuUi(Of T)(crea As Func(Of T)) As T
+        Dim risultato As T = Nothing
+        SuUi(Function()
+                 risultato = crea()
+                 Return Task.CompletedTask
+             End Function)
+        Return risultato
+    End Function
+
+    ''' <summary>Mostra il form sul thread UI, esegue l'azione quando e' mostrato, poi lo chiude.</summary>
+    Public Sub ConForm(Of T As Form)(crea As Func(Of T), azione As Func(Of T, Task), Optional timeoutSecondi As Integer = 180)
+        SuUi(Async Function()
+                 Dim f As T = crea()
+                 Dim mostrato As New TaskCompletionSource(Of Boolean)()
+                 AddHandler f.Shown, Sub() mostrato.TrySetResult(True)
+                 f.Show()
+                 Await mostrato.Task
+                 Try
+                     Await azione(f)
+                 Finally
+                     f.Dispose()
+                 End Try
+             End Function, timeoutSecondi)
     End Sub
 
     ''' <summary>Attende (senza bloccare il ciclo di messaggi) che la condizione sia vera.</summary>
