@@ -119,6 +119,9 @@ Public Module M09_ScansioneZone
         ' Every record written in this run gets this value as UltimoAggiornamento, and the same
         ' value is passed to the stale-record removal at the end.
         Dim inizio As Date = Date.Now
+        ' The DATETIME column keeps whole seconds: with the fraction, every row written here would
+        ' read as older than inizio and be removed as stale.
+        inizio = inizio.AddTicks(-(inizio.Ticks Mod TimeSpan.TicksPerSecond))
         ' The duration comes from the Stopwatch, so it is not affected by changes to the system
         ' clock during the scan.
         Dim orologio As Stopwatch = Stopwatch.StartNew()
