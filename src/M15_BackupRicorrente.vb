@@ -175,6 +175,9 @@ Public Module M15_BackupRicorrente
         For Each voceZonaLocale In zoneTrovateRaw
             Dim cartellaZona As String = voceZonaLocale.CartellaZona
             Dim workzoneTs As DateTime = voceZonaLocale.LastWriteWorkzone
+            ' The DATETIME column keeps whole seconds: without dropping the fraction, an unchanged
+            ' zone would always read as newer than its stored backup date.
+            workzoneTs = workzoneTs.AddTicks(-(workzoneTs.Ticks Mod TimeSpan.TicksPerSecond))
 
             ' Derivo commessa + percorso relativo dal path locale.
             Dim percorsoRelativo As String = CalcolaPercorsoRelativo(CartellaProgetti, cartellaZona)
