@@ -42,7 +42,7 @@ Public Module M11_SpostamentoZona
         ' Costruzione dei percorsi: la sorgente sta sotto il percorso UNC
         ' del proprietario, la destinazione sotto il percorso UNC condiviso.
         ' Cambia solo il prefisso UNC, il percorso relativo resta lo stesso.
-        Dim percorsoRelativoNormalizzato As String = richiesta.PercorsoRelativo.Replace("/"c, "\"c)
+        Dim percorsoRelativoNormalizzato As String = richiesta.PercorsoRelativo.Replace("/"c, Path.DirectorySeparatorChar)
         ' Path.Combine returns the second argument alone when it is rooted, so an absolute
         ' PercorsoRelativo would replace the UNC prefix entirely; the containment check that
         ' follows rejects that case along with ".." segments.

@@ -166,6 +166,24 @@ Public Module Ambiente
         End While
     End Function
 
+    ''' <summary>
+    ''' Risponde al prossimo MessageBox (sotto Mono un form modale sul thread UI) e ne restituisce il
+    ''' titolo: va avviata prima del clic che lo apre.
+    ''' </summary>
+    Public Async Function RispondiAlMessageBox(risposta As DialogResult) As Task(Of String)
+        Dim limite = Date.Now.AddSeconds(20)
+        Do
+            Dim box = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.GetType().Name = "MessageBoxForm")
+            If box IsNot Nothing Then
+                Dim titolo = box.Text
+                box.DialogResult = risposta
+                Return titolo
+            End If
+            If Date.Now > limite Then Throw New TimeoutException("Nessun MessageBox aperto")
+            Await Task.Delay(50)
+        Loop
+    End Function
+
     ''' <summary>Chiama un membro privato di un oggetto (o di un modulo, con oggetto Nothing).</summary>
     Public Function Chiama(tipo As Type, oggetto As Object, nome As String, ParamArray argomenti() As Object) As Object
         Dim m = tipo.GetMethod(nome, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or
