@@ -167,15 +167,18 @@ Public Module Ambiente
     End Function
 
     ''' <summary>
-    ''' Risponde al prossimo MessageBox (sotto Mono un form modale sul thread UI) e ne restituisce il
-    ''' titolo: va avviata prima del clic che lo apre.
+    ''' Risponde al prossimo MessageBox (sotto Mono un form modale sul thread UI) e ne restituisce
+    ''' titolo e testo: va avviata prima del clic che lo apre.
     ''' </summary>
     Public Async Function RispondiAlMessageBox(risposta As DialogResult) As Task(Of String)
         Dim limite = Date.Now.AddSeconds(20)
         Do
             Dim box = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.GetType().Name = "MessageBoxForm")
             If box IsNot Nothing Then
-                Dim titolo = box.Text
+                ' Titolo e testo (il testo sta in un campo privato del form di Mono).
+                Dim testi = box.GetType().GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
+                    Where(Function(c) c.FieldType Is GetType(String)).Select(Function(c) CStr(c.GetValue(box)))
+                Dim titolo = box.Text & vbLf & String.Join(vbLf, testi)
                 box.DialogResult = risposta
                 Return titolo
             End If

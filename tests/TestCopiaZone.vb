@@ -172,7 +172,7 @@ Public Class TestCopiaZone
                 nuova.Cells(f.colNomePc.Index).Value = "PC-ANNA"
                 Dim rifiuto = RispondiAlMessageBox(DialogResult.OK)
                 f.btnSalvaPostazioni.PerformClick()
-                Assert.Equal("Salva postazioni", Await rifiuto)
+                Assert.StartsWith("Salva postazioni" & vbLf, Await rifiuto)
                 Assert.Equal(2L, CLng(Scalare("SELECT COUNT(*) FROM postazioni")))
 
                 ' Completa la nuova riga e rinomina la chiave di PC-LUIGI.
@@ -193,7 +193,7 @@ Public Class TestCopiaZone
                 anna.Selected = True
                 Dim conferma = RispondiAlMessageBox(DialogResult.Yes)
                 f.btnRimuoviPostazione.PerformClick()
-                Assert.Equal("Rimuovi postazione", Await conferma)
+                Assert.StartsWith("Rimuovi postazione" & vbLf, Await conferma)
                 Await AttendiFinche(Function() f.lblStato.Text = "Postazione rimossa: PC-ANNA")
                 f.btnRicaricaPostazioni.PerformClick()
                 Await AttendiFinche(Function() f.lblStato.Text = "Anagrafica postazioni ricaricata dal DB.")
