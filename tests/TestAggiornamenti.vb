@@ -25,11 +25,13 @@ Public Class TestAggiornamenti
         File.WriteAllText(pagina, "manutenzione in corso")
         Assert.Equal("Risposta inattesa dal server: 'manutenzione in corso'", (Await M18_AutoUpdate.ControllaAggiornamentiAsync()).Errore)
 
+        ' Il server torna a pubblicare la versione locale: il controllo silenzioso all'avvio degli
+        ' altri test non propone nulla.
         Server("stop")
         Try
             Assert.StartsWith("Rete: ", (Await M18_AutoUpdate.ControllaAggiornamentiAsync()).Errore)
         Finally
-            Server("start")
+            Server("start 20260520.1551")
         End Try
     End Function
 

@@ -28,7 +28,7 @@ mariadb -uroot --socket="$lavoro/mysqld.sock" -e "CREATE DATABASE gestorecommess
 
 Xvfb "$display" -screen 0 1280x900x24 >/dev/null 2>&1 &
 pid_xvfb=$!
-[ -f stubs/aggiornamenti/server.sh ] && { bash stubs/aggiornamenti/server.sh start >"$lavoro/aggiornamenti.log" 2>&1 || cat "$lavoro/aggiornamenti.log"; }
+[ -f stubs/aggiornamenti/server.sh ] && { bash stubs/aggiornamenti/server.sh start 20260520.1551 >"$lavoro/aggiornamenti.log" 2>&1 || cat "$lavoro/aggiornamenti.log"; }
 
 # Il runner gira dalla cartella dei test: li' e' la BaseDirectory del programma (7z, Risorse, config)
 cp ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/*.* tests/bin/Debug/net48/
