@@ -88,7 +88,7 @@ Public Module M09_ScansioneZone
     End Function
 
     Private Function CalcolaPercorsoRelativo(radice As String, completo As String) As String
-        ' Adding exactly one trailing backslash makes the root match whether or not it was
+        ' Adding exactly one trailing separator makes the root match whether or not it was
         ' configured with one. A path outside the root is returned whole, with its backslashes
         ' unchanged.
         Dim radiceNorm As String = radice.TrimEnd(IO.Path.DirectorySeparatorChar) & IO.Path.DirectorySeparatorChar

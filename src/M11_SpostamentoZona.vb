@@ -340,7 +340,7 @@ Public Module M11_SpostamentoZona
     ' Vero se il percorso, una volta risolto, si trova sotto la cartella base.
     Private Function StaDentroCartella(base As String, percorso As String) As Boolean
         Try
-            ' Appending a trailing backslash to both sides stops "\\srv\zone" from matching
+            ' Appending a trailing separator to both sides stops "\\srv\zone" from matching
             ' "\\srv\zone2" and lets a path equal to the base count as inside. An empty value
             ' resolves to the current directory.
             Dim baseCompleta As String = Path.GetFullPath(If(String.IsNullOrEmpty(base), ".", base)).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
@@ -353,7 +353,7 @@ Public Module M11_SpostamentoZona
         End Try
     End Function
 
-    ' Percorso relativo al percorso-radice, normalizzato con backslash.
+    ' Percorso relativo al percorso-radice, con il separatore della piattaforma.
     Private Function CalcolaPercorsoRelativo(radice As String, completo As String) As String
         Dim radiceNorm As String = radice.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
 

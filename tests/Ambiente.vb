@@ -38,8 +38,7 @@ Public Module Ambiente
         End Using
     End Sub
 
-    ''' <summary>Esegue una query sul database del test e restituisce il primo valore.</summary>
-    Public Function Scalare(sql As String, ParamArray parametri() As Object) As Object
+    Private Function ConComando(Of T)(sql As String, parametri() As Object, azione As Func(Of MySqlCommand, T)) As T
         Using con As New MySqlConnection(M08_DatabaseZone.CostruisciConnectionString())
             con.Open()
             Using cmd = con.CreateCommand()
@@ -47,22 +46,18 @@ Public Module Ambiente
                 For i = 0 To parametri.Length - 1
                     cmd.Parameters.AddWithValue("@p" & i.ToString(), parametri(i))
                 Next
-                Return cmd.ExecuteScalar()
+                Return azione(cmd)
             End Using
         End Using
     End Function
 
+    ''' <summary>Esegue una query sul database del test (parametri @p0, @p1...) e restituisce il primo valore.</summary>
+    Public Function Scalare(sql As String, ParamArray parametri() As Object) As Object
+        Return ConComando(sql, parametri, Function(cmd) cmd.ExecuteScalar())
+    End Function
+
     Public Sub Comando(sql As String, ParamArray parametri() As Object)
-        Using con As New MySqlConnection(M08_DatabaseZone.CostruisciConnectionString())
-            con.Open()
-            Using cmd = con.CreateCommand()
-                cmd.CommandText = sql
-                For i = 0 To parametri.Length - 1
-                    cmd.Parameters.AddWithValue("@p" & i.ToString(), parametri(i))
-                Next
-                cmd.ExecuteNonQuery()
-            End Using
-        End Using
+        ConComando(sql, parametri, Function(cmd) cmd.ExecuteNonQuery())
     End Sub
 
     Public Function NuovaCartella() As String
