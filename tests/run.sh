@@ -31,7 +31,8 @@ pid_xvfb=$!
 [ -f stubs/aggiornamenti/server.sh ] && { bash stubs/aggiornamenti/server.sh start 20260520.1551 >"$lavoro/aggiornamenti.log" 2>&1 || cat "$lavoro/aggiornamenti.log"; }
 
 # Il runner gira dalla cartella dei test: li' e' la BaseDirectory del programma (7z, Risorse, config)
-cp ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/*.* tests/bin/Debug/net48/
+pacchetti=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
+cp "$pacchetti"/xunit.runner.console/2.9.3/tools/net48/*.* tests/bin/Debug/net48/
 DISPLAY=$display MONO_IOMAP=all GC_TEST_MYSQL_PORT=$porta \
     mono tests/bin/Debug/net48/xunit.console.exe tests/bin/Debug/net48/GestoreCommesse.Tests.dll -noappdomain -parallel none "$@" 2>&1 | tee "$lavoro/xunit.log"
 esito=${PIPESTATUS[0]}
