@@ -10,6 +10,11 @@ Public Module Ambiente
 
     ''' <summary>Punta il programma al MariaDB avviato da run.sh e svuota il database.</summary>
     Public Sub PreparaDatabase(Optional creaSchema As Boolean = True)
+        ' Cartelle di lavoro fuori dai predefiniti di Windows (C:\..., D:\...), che qui sarebbero relativi.
+        Dim lavoro = NuovaCartella()
+        M00_Avvio.CartellaProgetti = Path.Combine(lavoro, "progetti")
+        M00_Avvio.CartellaTemporaneaLocale = Path.Combine(lavoro, "temp")
+        M00_Avvio.CartellaDestinazioneCompressi = Path.Combine(lavoro, "archivio")
         M00_Avvio.MySqlHost = "127.0.0.1"
         M00_Avvio.MySqlPort = CInt(If(Environment.GetEnvironmentVariable("GC_TEST_MYSQL_PORT"), "33307"))
         M00_Avvio.MySqlDatabase = "gestorecommesse_test"

@@ -11,6 +11,8 @@ Public Class TestCopiaZone
     Public Sub New()
         PreparaDatabase()
         M00_Avvio.Inizializza()
+        ' Come all'avvio del programma: la pagina di Copia Zone viene estratta in Risorse.
+        M17_BundleEstrazione.EstraiBundle()
         M00_Avvio.MinimizzaInTray = False
         M00_Avvio.IntervalloScansioneMinuti = 0
         radice = NuovaCartella()
