@@ -782,6 +782,7 @@ Partial Public Class FormPrincipale
         nuova.Cells(colDataModifica.Index).Value = "(nuovo)"
         ' Tag = Nothing -> riga nuova, non ancora salvata.
         nuova.Tag = Nothing
+        grigliaPostazioni.RefreshEdit()
         grigliaPostazioni.CurrentCell = nuova.Cells(colNomeAmichevole.Index)
     End Sub
 

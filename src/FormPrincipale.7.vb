@@ -134,6 +134,8 @@ Partial Public Class FormPrincipale
             ' Tag: chiave originale della postazione, usata per la rimozione dal DB.
             row.Tag = p.NomePc
         Next
+        ' EditOnEnter: la cella corrente e' entrata in modifica prima dei valori; l'editor li rilegge.
+        grigliaPostazioni.RefreshEdit()
 
         AggiornaEtichettaPostazioneCorrente(lista)
     End Function

@@ -160,28 +160,32 @@ Public Class TestCopiaZone
         Assert.Equal("ok|luigi|mario|3", CStr(Scalare("SELECT CONCAT(esito, '|', proprietario_origine, '|', proprietario_destinazione, '|', file_copiati) FROM log_spostamento")))
     End Sub
 
+    ''' <summary>Scrive in una cella come l'utente: la rende corrente, digita nell'editor e conferma.</summary>
+    Private Sub Digita(f As FormPrincipale, cella As DataGridViewCell, testo As String)
+        f.grigliaPostazioni.CurrentCell = cella
+        f.grigliaPostazioni.EditingControl.Text = testo
+        f.grigliaPostazioni.EndEdit()
+    End Sub
+
     <Fact>
     Public Sub Postazioni_SalvaRinominaRimuoviRispondendoAlMessageBoxERicarica()
         ConForm(Function() New FormPrincipale(),
             Async Function(f)
                 Await AttendiFinche(Function() f.grigliaPostazioni.Rows.Count = 2)
-                ' Mono (EditOnEnter): la cella corrente resta in modifica con il testo di prima del
-                ' caricamento e lo riscriverebbe uscendo; Windows rinfresca la modifica da solo.
-                f.grigliaPostazioni.CancelEdit()
                 ' Riga incompleta: il salvataggio e' rifiutato e il DB resta com'e'.
                 f.btnAggiungiPostazioneVuota.PerformClick()
                 Dim nuova = f.grigliaPostazioni.Rows(f.grigliaPostazioni.Rows.Count - 1)
-                nuova.Cells(f.colNomePc.Index).Value = "PC-ANNA"
+                Digita(f, nuova.Cells(f.colNomePc.Index), "PC-ANNA")
                 Dim rifiuto = RispondiAlMessageBox(DialogResult.OK)
                 f.btnSalvaPostazioni.PerformClick()
-                Assert.StartsWith("Salva postazioni" & vbLf, Await rifiuto)
+                Assert.Contains("NomePc=""PC-ANNA"" Nome=""""", Await rifiuto)
                 Assert.Equal(2L, CLng(Scalare("SELECT COUNT(*) FROM postazioni")))
 
                 ' Completa la nuova riga e rinomina la chiave di PC-LUIGI.
-                nuova.Cells(f.colNomeAmichevole.Index).Value = "anna"
-                nuova.Cells(f.colPercorsoUncPostazione.Index).Value = "/srv/anna"
+                Digita(f, nuova.Cells(f.colNomeAmichevole.Index), "anna")
+                Digita(f, nuova.Cells(f.colPercorsoUncPostazione.Index), "/srv/anna")
                 Dim luigi = f.grigliaPostazioni.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells(f.colNomePc.Index).Value) = "PC-LUIGI")
-                luigi.Cells(f.colNomePc.Index).Value = "PC-LUIGI2"
+                Digita(f, luigi.Cells(f.colNomePc.Index), "PC-LUIGI2")
                 f.btnSalvaPostazioni.PerformClick()
                 Await AttendiFinche(Function() f.lblStato.Text.StartsWith("Anagrafica postazioni salvata"))
                 Assert.Equal("PC-ANNA,PC-LUIGI2," & M00_Avvio.NomePcEffettivo,
@@ -189,7 +193,6 @@ Public Class TestCopiaZone
 
                 ' Rimuove PC-ANNA rispondendo Si' alla conferma, poi ricarica dal DB.
                 Await AttendiFinche(Function() f.grigliaPostazioni.Rows.Count = 3)
-                f.grigliaPostazioni.CancelEdit()
                 Dim anna = f.grigliaPostazioni.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells(f.colNomePc.Index).Value) = "PC-ANNA")
                 f.grigliaPostazioni.ClearSelection()
                 anna.Selected = True
@@ -202,6 +205,22 @@ Public Class TestCopiaZone
                 Assert.Equal(2, f.grigliaPostazioni.Rows.Count)
             End Function)
         Assert.Equal(2L, CLng(Scalare("SELECT COUNT(*) FROM postazioni")))
+    End Sub
+
+    <Fact>
+    Public Sub Postazioni_AnagraficaVuotaAggiungiQuestoPcESalva()
+        Comando("DELETE FROM postazioni")
+        ConForm(Function() New FormPrincipale(),
+            Async Function(f)
+                Await AttendiFinche(Function() f.lblQuestaPostazione.Text.Contains("NON REGISTRATA"))
+                f.btnAggiungiPostazioneCorrente.PerformClick()
+                Digita(f, f.grigliaPostazioni.Rows(0).Cells(f.colPercorsoUncPostazione.Index), mia)
+                Assert.Equal(M00_Avvio.NomePcEffettivo, f.grigliaPostazioni.Rows(0).Cells(f.colNomePc.Index).Value)
+                f.btnSalvaPostazioni.PerformClick()
+                Await AttendiFinche(Function() f.lblStato.Text.StartsWith("Anagrafica postazioni salvata"))
+            End Function)
+        Assert.Equal(M00_Avvio.NomePcEffettivo & "|" & Environment.UserName & "|" & mia,
+                     CStr(Scalare("SELECT CONCAT(nome_pc, '|', nome, '|', percorso_unc_condiviso) FROM postazioni")))
     End Sub
 
 End Class
