@@ -297,8 +297,8 @@ Partial Public Class FormPrincipale
             lblStatoPasswordMySql.Text = "(nessuna password salvata)"
             lblStatoPasswordMySql.ForeColor = Color.DimGray
         Else
-            ' An empty result from Decifra is taken to mean a password encrypted under a
-            ' different Windows account, which has to be entered again.
+            ' An empty result from Decifra is taken to mean a password encrypted with another
+            ' machine's key (a configuration copied from another PC), which has to be entered again.
             If M07_Cifratura.Decifra(MySqlPasswordCifrata).Length = 0 Then
                 lblStatoPasswordMySql.Text = "(password salvata da altro utente Windows - reinserire)"
                 lblStatoPasswordMySql.ForeColor = Color.OrangeRed

@@ -6,8 +6,24 @@ Public Module M07_Cifratura
 
     Private Const DimensioneIv As Integer = 16
 
-    ' Segnaposto: impostare qui la chiave AES a 32 byte
-    Private ReadOnly ChiaveAes As Byte() = New Byte(31) {}
+    ' Chiave AES a 32 byte di questa macchina: generata alla prima cifratura e custodita fuori
+    ' dal codice, in ProgramData, protetta con DPAPI in ambito macchina (la legge anche il servizio).
+    Private ReadOnly ChiaveAes As Byte() = CaricaChiaveMacchina()
+
+    Private Function CaricaChiaveMacchina() As Byte()
+        Dim cartella As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "GestoreCommesse")
+        Dim percorsoChiave As String = Path.Combine(cartella, "chiave.dat")
+        If File.Exists(percorsoChiave) Then
+            Return ProtectedData.Unprotect(File.ReadAllBytes(percorsoChiave), Nothing, DataProtectionScope.LocalMachine)
+        End If
+        Dim chiave(31) As Byte
+        Using rng As RandomNumberGenerator = RandomNumberGenerator.Create()
+            rng.GetBytes(chiave)
+        End Using
+        Directory.CreateDirectory(cartella)
+        File.WriteAllBytes(percorsoChiave, ProtectedData.Protect(chiave, Nothing, DataProtectionScope.LocalMachine))
+        Return chiave
+    End Function
 
     Public Function Cifra(testoInChiaro As String) As String
         If String.IsNullOrEmpty(testoInChiaro) Then Return ""

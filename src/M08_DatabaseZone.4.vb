@@ -23,6 +23,8 @@ Partial Public Module M08_DatabaseZone
                 Await cmd.ExecuteNonQueryAsync()
             End Using
         End Using
+        ' CREATE: AssicuraSchema crea le tabelle mancanti, quindi anche quella appena eliminata.
+        Await AssicuraSchema()
     End Function
 
     '======================================================================

@@ -158,6 +158,7 @@ Public Module M17_BundleEstrazione
         ' Estrai tutte le risorse embedded del prefisso.
         Dim asm As Assembly = Assembly.GetExecutingAssembly()
         Dim nomiRisorse() As String = asm.GetManifestResourceNames()
+        Dim tuttoEstratto As Boolean = True
 
         For Each nomeRisorsa As String In nomiRisorse
             If Not nomeRisorsa.StartsWith(prefisso, StringComparison.Ordinal) Then Continue For
@@ -175,15 +176,16 @@ Public Module M17_BundleEstrazione
                 EstraiSuFile(asm, nomeRisorsa, percorsoFileTarget)
             Catch
                 ' Avvio robusto: se qualcosa non va per una risorsa specifica, lo salta.
+                tuttoEstratto = False
             End Try
         Next
 
         ' Aggiorna il marker alla versione corrente.
         Try
             ' The marker is written last. A run stopped midway leaves no marker or the old one, so
-            ' the next start extracts everything again. Resources that failed individually do not
-            ' stop the marker from being written.
-            File.WriteAllText(percorsoMarker, versioneCorrente, Text.Encoding.UTF8)
+            ' the next start extracts everything again. A resource that failed leaves the marker
+            ' unwritten too, so the next start tries again.
+            If tuttoEstratto Then File.WriteAllText(percorsoMarker, versioneCorrente, Text.Encoding.UTF8)
         Catch
         End Try
 

@@ -9,10 +9,12 @@ Public Class TestAvvioEConfigurazione
         M00_Avvio.MySqlHost = "server-db.test"
         M00_Avvio.MySqlPort = 0
         M00_Avvio.MySqlUtente = "utente_xml"
+        M00_Avvio.MySqlPasswordCifrata = M07_Cifratura.Cifra("segreta-xml")
         M01_Configurazione.SalvaSuXml(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "configurazione.xml"))
         Try
             M00_Avvio.MySqlHost = "altro"
             M00_Avvio.MySqlUtente = "altro"
+            M00_Avvio.MySqlPasswordCifrata = ""
             M00_Avvio.TentativiSuErrore = 15
             M00_Avvio.LivelloCompressione = 12
             M00_Avvio.AlgoritmoCompressione = "Sconosciuto"
@@ -22,6 +24,18 @@ Public Class TestAvvioEConfigurazione
 
             Assert.Equal("server-db.test", M00_Avvio.MySqlHost)
             Assert.Equal("utente_xml", M00_Avvio.MySqlUtente)
+            Assert.Equal("segreta-xml", M07_Cifratura.Decifra(M00_Avvio.MySqlPasswordCifrata))
+            ' La password nel file non si decifra con una chiave tutta a zeri.
+            Dim dati = Convert.FromBase64String(M00_Avvio.MySqlPasswordCifrata)
+            Using aes = Security.Cryptography.Aes.Create()
+                Dim decifratore = aes.CreateDecryptor(New Byte(31) {}, dati.Take(16).ToArray())
+                Dim chiaro = ""
+                Try
+                    chiaro = Text.Encoding.UTF8.GetString(decifratore.TransformFinalBlock(dati, 16, dati.Length - 16))
+                Catch ex As Security.Cryptography.CryptographicException
+                End Try
+                Assert.NotEqual("segreta-xml", chiaro)
+            End Using
             Assert.Equal(3306, M00_Avvio.MySqlPort)
             Assert.Equal(10, M00_Avvio.TentativiSuErrore)
             Assert.Equal(9, M00_Avvio.LivelloCompressione)
@@ -43,6 +57,21 @@ Public Class TestAvvioEConfigurazione
         Assert.Equal("20260520.1551", File.ReadAllText(Path.Combine(risorse, ".bundle-version")))
 
         Assert.False(M17_BundleEstrazione.EstraiBundle())
+
+        ' Aggiornamento da una versione vecchia con index.html non scrivibile (chattr +i, da root):
+        ' il marker non passa alla nuova versione, cosi' l'avvio dopo riprova.
+        Dim marker = Path.Combine(risorse, ".bundle-version")
+        Dim indice = Path.Combine(risorse, "index.html")
+        File.WriteAllText(marker, "20250101.0000")
+        Process.Start("chattr", "+i """ & indice & """").WaitForExit()
+        Try
+            Assert.True(M17_BundleEstrazione.EstraiBundle())
+        Finally
+            Process.Start("chattr", "-i """ & indice & """").WaitForExit()
+        End Try
+        Assert.NotEqual("20260520.1551", If(File.Exists(marker), File.ReadAllText(marker), ""))
+        Assert.True(M17_BundleEstrazione.EstraiBundle())
+        Assert.Equal("20260520.1551", File.ReadAllText(marker))
     End Sub
 
     <Fact>
@@ -99,7 +128,6 @@ Public Class TestAvvioEConfigurazione
         Assert.Contains("log_backup.esito: tipo errato", errato.Discrepanze(0).Descrizione())
 
         Await M08_DatabaseZone.RicreaTabella("log_backup")
-        Await M08_DatabaseZone.AssicuraSchema()
         Assert.False((Await M08_DatabaseZone.VerificaSchemaTabelle()).HaProblemi)
     End Function
 
