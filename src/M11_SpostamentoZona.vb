@@ -219,11 +219,11 @@ Public Module M11_SpostamentoZona
             ' This removes empty subfolders only, never the root; the root is deleted below, and
             ' only when no file was left behind.
             RimuoviCartelleVuoteRicorsivo(cartellaSorgente)
-            ' Provo anche a rimuovere la radice sorgente
-            ' (quando tutti i file sono stati spostati senza superstiti).
+            ' Provo anche a rimuovere la radice sorgente (quando tutti i file sono stati spostati
+            ' senza superstiti), solo se vuota: un file salvato dopo l'enumerazione resta li'.
             If elencoSuperstiti.Count = 0 Then
                 Try
-                    Directory.Delete(cartellaSorgente, True)
+                    Directory.Delete(cartellaSorgente, False)
                     Log(logRiga, "Cartella sorgente rimossa.")
                 Catch ex As Exception
                     Log(logRiga, "Avviso: impossibile rimuovere cartella sorgente: " & ex.Message)

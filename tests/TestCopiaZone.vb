@@ -160,6 +160,22 @@ Public Class TestCopiaZone
         Assert.Equal("ok|luigi|mario|3", CStr(Scalare("SELECT CONCAT(esito, '|', proprietario_origine, '|', proprietario_destinazione, '|', file_copiati) FROM log_spostamento")))
     End Sub
 
+    <Fact>
+    Public Async Function Spostamento_FileSalvatoDalProprietarioDuranteLaCopiaRestaNellaSorgente() As Task
+        Dim sorgente = CreaZona(altra, "300/ZonaY")
+        InserisciZona("luigi", altra, "300", "300/ZonaY", "", "ZonaY")
+        M00_Avvio.NomeUtente = "mario"
+        M00_Avvio.PercorsoUncCondiviso = mia
+        Dim nuovo = Path.Combine(sorgente, "salvato_durante_la_copia.txt")
+        Dim esito = Await M11_SpostamentoZona.EseguiSpostamento(
+            New M10_PonteJavaScript.RichiestaSpostamento With {.Commessa = "300", .PercorsoRelativo = "300/ZonaY", .NomeZona = "ZonaY", .Proprietario = "luigi", .PercorsoUnc = altra},
+            Nothing, Sub(fatti, totali) If fatti = 1 Then File.WriteAllText(nuovo, "lavoro nuovo"))
+
+        Assert.True(esito.Successo, esito.Messaggio)
+        Assert.Equal(3, esito.FileRimossi)
+        Assert.Equal("lavoro nuovo", File.ReadAllText(nuovo))
+    End Function
+
     ''' <summary>Scrive in una cella come l'utente: la rende corrente, digita nell'editor e conferma.</summary>
     Private Sub Digita(f As FormPrincipale, cella As DataGridViewCell, testo As String)
         f.grigliaPostazioni.CurrentCell = cella
