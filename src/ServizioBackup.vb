@@ -51,9 +51,12 @@ Public Class ServizioBackup
 
         Try
             ' The configuration is reloaded on every tick, so changes to the time or the enable
-            ' flag apply without a restart.
-            CaricaConfigurazioneDaDb().GetAwaiter().GetResult()
-        Catch
+            ' flag apply without a restart. A failed load is written to the service log.
+            If Not CaricaConfigurazioneDaDb().GetAwaiter().GetResult() Then
+                ScriviLogServizio("Configurazione non letta dal database (MySQL non raggiungibile o non configurato).")
+            End If
+        Catch ex As Exception
+            ScriviLogServizio("Errore lettura configurazione: " & ex.Message)
             Exit Sub
         End Try
 

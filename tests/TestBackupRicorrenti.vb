@@ -127,6 +127,8 @@ Public Class TestBackupRicorrenti
         M00_Avvio.OrarioBackupNotturno = Date.Now.ToString("HH:mm")
         M01_Configurazione.SalvaConfigurazioneSuDb().GetAwaiter().GetResult()
 
+        ' Il primo minuto la tabella della configurazione non si legge: il servizio lo scrive nel log.
+        Comando("RENAME TABLE configurazione_app TO configurazione_app_ferma")
         Dim blocco = Path.Combine(radice, "servizio.lock")
         Dim psi As New ProcessStartInfo("mono-service", "-l:""" & blocco & """ -d:""" & programma & """ GestoreCommesse.exe --servizio") With {
             .UseShellExecute = False, .WorkingDirectory = programma}
@@ -134,7 +136,12 @@ Public Class TestBackupRicorrenti
         Using host = Process.Start(psi)
             host.WaitForExit(10000)
             Dim logServizio = Path.Combine(programma, "servizio_" & Date.Now.ToString("yyyyMMdd") & ".log")
-            Dim limite = Date.Now.AddSeconds(170)
+            Dim limite = Date.Now.AddSeconds(240)
+            While Not (File.Exists(logServizio) AndAlso File.ReadAllText(logServizio).Contains("Configurazione non letta dal database"))
+                Assert.True(Date.Now < limite, "Il servizio non ha scritto nel log la configurazione non letta")
+                Thread.Sleep(2000)
+            End While
+            Comando("RENAME TABLE configurazione_app_ferma TO configurazione_app")
             ' Il servizio rilegge la configurazione a ogni minuto: l'orario segue l'ora corrente.
             While Not (File.Exists(logServizio) AndAlso File.ReadAllText(logServizio).Contains("Ciclo notturno: "))
                 Assert.True(Date.Now < limite, "Il servizio non ha eseguito il ciclo notturno")
