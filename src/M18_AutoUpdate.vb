@@ -132,7 +132,9 @@ Public Module M18_AutoUpdate
             sb.AppendLine("del ""%~f0"" >nul 2>&1")
             sb.AppendLine("endlocal")
 
-            File.WriteAllText(percorsoBat, sb.ToString(), Text.Encoding.ASCII)
+            ' cmd.exe legge lo script con la code page OEM: cosi' i percorsi con lettere accentate
+            ' (es. il profilo utente) restano quelli veri.
+            File.WriteAllText(percorsoBat, sb.ToString(), Text.Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.OEMCodePage))
 
             ' Avvio detached con finestra nascosta: il bat prosegue
             ' anche dopo la chiusura dell'app.
@@ -220,6 +222,16 @@ Public Module M18_AutoUpdate
 
     End Sub
 
+    ''' <summary>
+    ''' Aggiornamento non applicato: riavvia il servizio fermato per l'aggiornamento (prompt UAC)
+    ''' e cancella il flag, che serviva solo al riavvio dopo la sostituzione.
+    ''' </summary>
+    Private Sub RiavviaServizioFermato(ByVal servizioFermato As Boolean)
+        If Not servizioFermato Then Return
+        M14_GestioneServizio.AvviaServizio()
+        CancellaServizioEraRunning()
+    End Sub
+
 #End Region
 
     ''' <summary>
@@ -285,6 +297,7 @@ Public Module M18_AutoUpdate
         ' Se il servizio schedulato e' in esecuzione blocca l'EXE: la copy
         ' dello script di update fallirebbe. Quindi si ferma il servizio
         ' via UAC e se ne salva lo stato per riavviarlo dopo la sostituzione.
+        Dim servizioFermato As Boolean = False
         If M14_GestioneServizio.LeggiStatoServizio() = M14_GestioneServizio.StatoServizio.InEsecuzione Then
 
             Dim scelta As DialogResult = MessageBox.Show(finestraPadre,
@@ -318,6 +331,7 @@ Public Module M18_AutoUpdate
             Next
 
             SalvaServizioEraRunning(True)
+            servizioFermato = True
 
         Else
             SalvaServizioEraRunning(False)
@@ -341,6 +355,7 @@ Public Module M18_AutoUpdate
                             "GestoreCommesse",
                             MessageBoxButtons.OK,
                             MessageBoxIcon.Error)
+            RiavviaServizioFermato(servizioFermato)
             Return True
         End Try
 
@@ -351,6 +366,7 @@ Public Module M18_AutoUpdate
                             "GestoreCommesse",
                             MessageBoxButtons.OK,
                             MessageBoxIcon.Error)
+            RiavviaServizioFermato(servizioFermato)
             Return True
         End If
 
@@ -361,6 +377,7 @@ Public Module M18_AutoUpdate
                             "GestoreCommesse",
                             MessageBoxButtons.OK,
                             MessageBoxIcon.Error)
+            RiavviaServizioFermato(servizioFermato)
             Return True
         End If
 

@@ -50,6 +50,16 @@ Public Class TestAggiornamenti
         Dim scaricato = Directory.GetFiles(Path.GetTempPath(), "GestoreCommesse_update_20991231_2359_*.exe").Except(prima).Single()
         Assert.Equal(File.ReadAllBytes(Path.Combine(Path.GetDirectoryName(pagina), "GestoreCommesse.exe")), File.ReadAllBytes(scaricato))
         File.Delete(scaricato)
+
+        ' Lo script di sostituzione con un percorso accentato (profilo "Nicolò"), come lo chiama
+        ' ScaricaEApplicaAsync: cmd.exe lo legge nella code page OEM.
+        Dim primaScript = Directory.GetFiles(Path.GetTempPath(), "gc_update_*.bat")
+        Dim sorgente = Path.Combine(NuovaCartella(), "Nicolò", "GestoreCommesse_update.exe")
+        Chiama(GetType(M18_AutoUpdate), Nothing, "PianificaSostituzione", sorgente, "/opt/GestoreCommesse.exe", "")
+        Dim script = Directory.GetFiles(Path.GetTempPath(), "gc_update_*.bat").Except(primaScript).Single()
+        Dim oem = Text.Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.OEMCodePage)
+        Assert.Contains("set ""SRC=" & sorgente & """", File.ReadAllText(script, oem))
+        File.Delete(script)
     End Sub
 
 End Class
