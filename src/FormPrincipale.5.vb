@@ -115,8 +115,16 @@ Partial Public Class FormPrincipale
             End Try
 
             ' This second check reflects the schema after migration. Leftover discrepancies turn
-            ' the indicator to warning, not error.
-            Dim risultatoPost As M08_DatabaseZone.RisultatoVerificaSchema = Await M08_DatabaseZone.VerificaSchemaTabelle()
+            ' the indicator to warning, not error; a failed check is reported like the first one.
+            Dim risultatoPost As M08_DatabaseZone.RisultatoVerificaSchema = Nothing
+            Try
+                risultatoPost = Await M08_DatabaseZone.VerificaSchemaTabelle()
+            Catch ex As Exception
+                indMySql.BackColor = ColoreErrore
+                lblStato.Text = "Verifica finale fallita: " & ex.Message
+                MessageBox.Show(Me, "Verifica finale dello schema fallita:" & vbCrLf & vbCrLf & ex.Message, "Inizializza database", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                Return
+            End Try
             indMySql.BackColor = If(risultatoPost.HaProblemi, ColoreAvviso, ColoreOk)
 
             ' Riepilogo delle modifiche effettuate, calcolato confrontando prima e dopo.

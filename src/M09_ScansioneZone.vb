@@ -157,6 +157,7 @@ Public Module M09_ScansioneZone
                 Dim nCom As Integer = commesse.Count
                 Dim nFatte As Integer = 0
                 Dim zoneRegistratiQui As Integer = 0
+                Dim erroriUpsert As Integer = 0
 
                 For Each commessa In commesse
                     Dim nomeCommessa As String = IO.Path.GetFileName(commessa)
@@ -187,6 +188,7 @@ Public Module M09_ScansioneZone
                             zoneRegistratiQui += 1
                         Catch ex As Exception
                             Log(logRiga, $"Errore upsert {rel}: {ex.Message}")
+                            erroriUpsert += 1
                         End Try
                     Next
 
@@ -195,8 +197,10 @@ Public Module M09_ScansioneZone
                     avanzamento?.Invoke(nFatte, nCom)
                 Next
 
-                ' This runs only if the whole loop finished without an exception.
-                Dim rimosse As Integer = Await RimuoviZoneObsoleteUtente(c, NomeUtente, inizio)
+                ' This runs only if the whole loop finished without an exception, and only when
+                ' every upsert succeeded: a zone whose upsert failed keeps its old timestamp.
+                Dim rimosse As Integer = 0
+                If erroriUpsert = 0 Then rimosse = Await RimuoviZoneObsoleteUtente(c, NomeUtente, inizio)
 
                 esito.ZoneRimosseDB = rimosse
                 esito.ZoneTrovate = zoneRegistratiQui

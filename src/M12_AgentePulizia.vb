@@ -106,8 +106,13 @@ Public Module M12_AgentePulizia
 
                 System.IO.File.Delete(fullPath)
 
-                ' File cancellato: rimuoviamo anche il record dalla tabella.
-                Await RimuoviSuperstite(sup.Id)
+                ' File cancellato: rimuoviamo anche il record dalla tabella. Un errore DB qui non
+                ' fa contare il file come ancora bloccato: il ciclo dopo trova il file sparito.
+                Try
+                    Await RimuoviSuperstite(sup.Id)
+                Catch exDb As Exception
+                    Log(logRiga, "  errore DB su superstite id=" & sup.Id.ToString() & ": " & exDb.Message)
+                End Try
                 esito.FileCancellati += 1
                 Log(logRiga, "  cancellato: " & sup.FileSuperstiteRelativo)
 
