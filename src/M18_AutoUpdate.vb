@@ -223,11 +223,12 @@ Public Module M18_AutoUpdate
     End Sub
 
     ''' <summary>
-    ''' Aggiornamento non applicato: riavvia il servizio fermato per l'aggiornamento (prompt UAC)
-    ''' e cancella il flag, che serviva solo al riavvio dopo la sostituzione.
+    ''' Aggiornamento non applicato: se il flag dice che il servizio e' stato fermato per
+    ''' l'aggiornamento, lo riavvia (prompt UAC) e cancella il flag, che serviva solo al riavvio
+    ''' dopo la sostituzione.
     ''' </summary>
-    Private Sub RiavviaServizioFermato(ByVal servizioFermato As Boolean)
-        If Not servizioFermato Then Return
+    Private Sub RiavviaServizioFermato()
+        If Not LeggiServizioEraRunning() Then Return
         M14_GestioneServizio.AvviaServizio()
         CancellaServizioEraRunning()
     End Sub
@@ -297,7 +298,6 @@ Public Module M18_AutoUpdate
         ' Se il servizio schedulato e' in esecuzione blocca l'EXE: la copy
         ' dello script di update fallirebbe. Quindi si ferma il servizio
         ' via UAC e se ne salva lo stato per riavviarlo dopo la sostituzione.
-        Dim servizioFermato As Boolean = False
         If M14_GestioneServizio.LeggiStatoServizio() = M14_GestioneServizio.StatoServizio.InEsecuzione Then
 
             Dim scelta As DialogResult = MessageBox.Show(finestraPadre,
@@ -331,7 +331,6 @@ Public Module M18_AutoUpdate
             Next
 
             SalvaServizioEraRunning(True)
-            servizioFermato = True
 
         Else
             SalvaServizioEraRunning(False)
@@ -355,7 +354,7 @@ Public Module M18_AutoUpdate
                             "GestoreCommesse",
                             MessageBoxButtons.OK,
                             MessageBoxIcon.Error)
-            RiavviaServizioFermato(servizioFermato)
+            RiavviaServizioFermato()
             Return True
         End Try
 
@@ -366,7 +365,7 @@ Public Module M18_AutoUpdate
                             "GestoreCommesse",
                             MessageBoxButtons.OK,
                             MessageBoxIcon.Error)
-            RiavviaServizioFermato(servizioFermato)
+            RiavviaServizioFermato()
             Return True
         End If
 
@@ -377,7 +376,7 @@ Public Module M18_AutoUpdate
                             "GestoreCommesse",
                             MessageBoxButtons.OK,
                             MessageBoxIcon.Error)
-            RiavviaServizioFermato(servizioFermato)
+            RiavviaServizioFermato()
             Return True
         End If
 
