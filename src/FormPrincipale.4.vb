@@ -1,5 +1,4 @@
 Imports GestoreCommesse.M00_Avvio
-Imports GestoreCommesse.M02_Database
 Imports GestoreCommesse.M09_ScansioneZone
 Imports GestoreCommesse.M12_AgentePulizia
 

@@ -4,17 +4,8 @@ Imports Microsoft.Web.WebView2.Core
 Imports Microsoft.Win32
 Imports GestoreCommesse.M00_Avvio
 Imports GestoreCommesse.M01_Configurazione
-Imports GestoreCommesse.M02_LogOperazioni
-Imports GestoreCommesse.M03_SchemaDatabase
-Imports GestoreCommesse.M04_ClassificazioneMenu
-Imports GestoreCommesse.M05_CartelleLocali
-Imports GestoreCommesse.M06_ScansioneZone
-Imports GestoreCommesse.M07_RicercaStarSearch
-Imports GestoreCommesse.M08_DettaglioCartella
 Imports GestoreCommesse.M10_PonteJavaScript
 Imports GestoreCommesse.M11_SpostamentoZona
-Imports GestoreCommesse.M12_IntegrazioneWeb
-Imports GestoreCommesse.M13_DownloadAutomatico
 Imports GestoreCommesse.M15_BackupRicorrente
 
 Partial Public Class FormPrincipale
