@@ -276,7 +276,7 @@ Partial Public Class FormPrincipale
         chkCancellaCartellaCompressa.Checked = CancellaCartellaCompressa
         chkAvviaConWindows.Checked = AvviaConWindows
         chkMinimizzaInTray.Checked = MinimizzaInTray
-        lblVersione.Text = "Versione: 20260520.1551"
+        lblVersione.Text = "Versione: " & VersioneApplicazione
 
         chkAbilitaBackupNotturno.Checked = AbilitaBackupNotturno
         ImpostaOrarioBackupSuPicker(OrarioBackupNotturno)
@@ -341,12 +341,12 @@ Partial Public Class FormPrincipale
     End Sub
 
     Private Sub SfogliaCartellaIn(ByVal casella As System.Windows.Forms.TextBox, ByVal descrizione As String)
-        Using couvraDiagCartella As New FolderBrowserDialog()
-            couvraDiagCartella.Description = descrizione
+        Using dialogoCartella As New FolderBrowserDialog()
+            dialogoCartella.Description = descrizione
             ' The dialog starts from the current path only when that folder exists.
-            If Directory.Exists(casella.Text) Then couvraDiagCartella.SelectedPath = casella.Text
-            If couvraDiagCartella.ShowDialog(Me) = System.Windows.Forms.DialogResult.OK Then
-                casella.Text = couvraDiagCartella.SelectedPath
+            If Directory.Exists(casella.Text) Then dialogoCartella.SelectedPath = casella.Text
+            If dialogoCartella.ShowDialog(Me) = System.Windows.Forms.DialogResult.OK Then
+                casella.Text = dialogoCartella.SelectedPath
             End If
         End Using
     End Sub

@@ -154,7 +154,7 @@ Partial Public Class FormPrincipale
 
     Private Sub btnDisinstallaServizio_Click(sender As Object, e As EventArgs) Handles btnDisinstallaServizio.Click
         Dim ris As DialogResult = MessageBox.Show(Me,
-            "Sei sicuro di voler disinstallare il servizio 'GestoreCommesseSvc'?" & vbCrLf &
+            "Sei sicuro di voler disinstallare il servizio '" & M14_GestioneServizio.NomeServizio & "'?" & vbCrLf &
             "Il backup notturno automatico non verra' piu' eseguito.",
             "GestoreCommesse", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
         ' Only an explicit Yes goes ahead; closing the dialog counts as No.
@@ -231,7 +231,7 @@ Partial Public Class FormPrincipale
             ' Nothing happens unless the flag says the service was running before the update.
             If Not M18_AutoUpdate.LeggiServizioEraRunning() Then Return
             Dim ris As DialogResult = MessageBox.Show(Me,
-                "Aggiornamento completato a versione 20260520.1551." & vbCrLf & vbCrLf &
+                "Aggiornamento completato a versione " & VersioneApplicazione & "." & vbCrLf & vbCrLf &
                 "Il servizio di backup notturno era attivo prima dell'aggiornamento." & vbCrLf &
                 "Vuoi riavviarlo ora? (un prompt UAC)",
                 "GestoreCommesse", MessageBoxButtons.YesNo, MessageBoxIcon.Information)

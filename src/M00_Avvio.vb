@@ -212,7 +212,7 @@ Public Module M00_Avvio
                 If AvviaConWindows Then
                     ' The exe name is fixed, so the entry points to GestoreCommesse.exe even if
                     ' the running file has another name.
-                    Dim exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GestoreCommesse.exe")
+                    Dim exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, M16_AutoInstaller.NomeEseguibile)
                     ' Quoted so a folder path with spaces is read as a single command.
                     Dim valore = """" & exe & """"
                     ' Rewritten on every call, so the entry follows the folder if the app is

@@ -83,7 +83,7 @@ Public Module M14_GestioneServizio
     Public Function InstallaServizio() As EsitoOperazioneServizio
         ' The path of the current executable is fixed in the registration, so installing from a
         ' different folder registers that copy.
-        Dim exePath As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GestoreCommesse.exe")
+        Dim exePath As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, M16_AutoInstaller.NomeEseguibile)
         Dim binPath As String = """" & exePath & """ --servizio"
 
         ' sc.exe needs the space after each "binPath=", "start=" and "DisplayName=". The inner

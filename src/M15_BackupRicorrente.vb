@@ -202,20 +202,20 @@ Public Module M15_BackupRicorrente
             statoDb.TryGetValue(chiave, statoPrec)
 
             ' --- 3a. Decide se backuppare
-            Dim dovrebuppare As Boolean = False
+            Dim daBackuppare As Boolean = False
             If statoPrec Is Nothing Then
-                dovrebuppare = True         ' prima volta in assoluto
+                daBackuppare = True         ' prima volta in assoluto
             ElseIf statoPrec.WorkzoneDataBackup = DateTime.MinValue Then
-                dovrebuppare = True         ' stato vuoto (mai backuppato)
+                daBackuppare = True         ' stato vuoto (mai backuppato)
             ElseIf workzoneTs > statoPrec.WorkzoneDataBackup Then
                 ' This is a strict comparison, so an equal timestamp means no backup. The stored
                 ' baseline is the workzone.ini time captured during the scan, not the backup time.
                 ' If workzone.ini changes while the archive is being built, the next cycle sees a
                 ' newer time and backs the zone up again.
-                dovrebuppare = True         ' workzone modificata dopo l'ultimo backup
+                daBackuppare = True         ' workzone modificata dopo l'ultimo backup
             End If
 
-            If Not dovrebuppare Then Continue For
+            If Not daBackuppare Then Continue For
 
             ' This is counted before the lock check, so ZoneDaBackuppare always equals
             ' BackupRiusciti plus BackupFalliti plus ZoneSaltatePerLock.
@@ -513,8 +513,8 @@ Public Module M15_BackupRicorrente
                 ' buttare giu' tutto il ciclo.
                 Exit Sub
             End Try
-            For Each sub2 As String In sottoCartelle
-                TrovaZoneRicorsivo(sub2, profondita + 1, zoneTrovate)
+            For Each sottoCartella As String In sottoCartelle
+                TrovaZoneRicorsivo(sottoCartella, profondita + 1, zoneTrovate)
             Next
         End If
     End Sub

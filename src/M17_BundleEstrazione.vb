@@ -56,11 +56,10 @@ Public Module M17_BundleEstrazione
         ' idempotente "version-based" invece che per hash singolo file, resistente alle
         ' ricostruzioni framework che cambiano gli hash delle DLL embedded.
         Dim destRisorse As String = Path.Combine(cartellaBase, "Risorse")
-        ' This value is checked for equality against the marker. Any change to it, not only an
-        ' increase, empties Risorse and extracts it again on the next start.
-        Dim versioneCorrente As String = "20260520.1551"
+        ' VersioneApplicazione is checked for equality against the marker. Any change to it, not
+        ' only an increase, empties Risorse and extracts it again on the next start.
         ' True only when Risorse was emptied and extracted again in this run.
-        Dim bundleAggiornato As Boolean = EstraiBundleVersionato(PrefissoRisorse, destRisorse, versioneCorrente)
+        Dim bundleAggiornato As Boolean = EstraiBundleVersionato(PrefissoRisorse, destRisorse, VersioneApplicazione)
 
         ' Se il bundle e stato aggiornato, invalida la cache WebView2 per forzare il caricamento delle risorse nuove.
         If bundleAggiornato Then
@@ -206,30 +205,30 @@ Public Module M17_BundleEstrazione
         ' le ultime due sono nome ed estensione del file.
         ' Per ricostruire il path, riapplichiamo il backslash a tutti i punti
         ' eccetto l'ultimo che precede l'estensione.
-        Dim partes() As String = nomeSenzaPrefisso.Split("."c)
-        If partes.Length = 0 Then Return nomeSenzaPrefisso
+        Dim parti() As String = nomeSenzaPrefisso.Split("."c)
+        If parti.Length = 0 Then Return nomeSenzaPrefisso
         ' A name with no dot is returned unchanged, as a file in the root.
-        If partes.Length = 1 Then Return partes(0)
+        If parti.Length = 1 Then Return parti(0)
 
         ' Es. "wkhtmltopdf.exe" diventa "wkhtmltopdf.exe" (start + ext).
         ' Es. "BBE.exe"        diventa "BBE.exe" (start + ext).
         ' Es. "BBE.AdoNet.dll" diventa "BBE\AdoNet.dll".
         ' Quindi: concatena start + "." + ext, poi sostituisci i punti
         ' intermedi con backslash.
-        Dim nomeCompleto As String = partes(partes.Length - 2) & "." & partes(partes.Length - 1)
+        Dim nomeCompleto As String = parti(parti.Length - 2) & "." & parti(parti.Length - 1)
         ' Exactly two parts means a file directly in the destination root.
-        If partes.Length = 2 Then
+        If parti.Length = 2 Then
             ' Solo start + ext (file senza sottocartelle): es. wkhtmltopdf.exe
             Return nomeCompleto
         End If
 
         ' sottocartelle intermedie + start + "." + ext
-        ' Es. partes = ["BBE", "AdoNet", "dll"] -> nomeCompleto="AdoNet.dll"
+        ' Es. parti = ["BBE", "AdoNet", "dll"] -> nomeCompleto="AdoNet.dll"
         ' Risultato: "BBE\AdoNet.dll"
-        Dim sottoPercorsiIntermedi() As String = New String(partes.Length - 3) {}
+        Dim sottoPercorsiIntermedi() As String = New String(parti.Length - 3) {}
         ' All parts except the last two become folders. Only the last dot survives, so "x.y.z.dll"
         ' becomes "x\y\z.dll". With ["BBE","AdoNet","dll"], the array has one slot, holding "BBE".
-        Array.Copy(partes, 0, sottoPercorsiIntermedi, 0, partes.Length - 2)
+        Array.Copy(parti, 0, sottoPercorsiIntermedi, 0, parti.Length - 2)
         Dim restoPath As String = String.Join("\", sottoPercorsiIntermedi)
         Return restoPath & "\" & nomeCompleto
     End Function

@@ -3,7 +3,7 @@ Imports System.Net.Http
 Imports System.Text.RegularExpressions
 
 ''' <summary>
-''' Modulo 18. Auto-aggiornamento del client desktop contro il firmware
+''' Modulo 18. Auto-aggiornamento del client desktop contro l'eseguibile
 ''' pubblicato sul sito. Fa una GET verso la pagina versione.php,
 ''' confronta la versione restituita con quella compilata nel client
 ''' e - se piu' recente - propone all'utente il download della nuova EXE.
@@ -24,19 +24,19 @@ Public Module M18_AutoUpdate
 
 #Region "    COSTANTI"
 
-    ' URL canonico del firmware giornaliero. Aggiornare qui se si sposta
+    ' URL canonici della versione e dell'eseguibile. Aggiornare qui se si sposta
     ' la pagina sul sito. La risposta e' un breve HTML generato da
     ' versione.php; per estrarre la versione si cerca il primo pattern
     ' YYYYMMDD.HHMM ovunque nel testo, cos&#236; che sia robusto ad una
     ' eventuale modifica del markup di contorno.
     Private Const UrlVersione As String = "https://updates.example/pagine/utility/gestorecommesse/versione.php"
-    Private Const UrlFirmware As String = "https://updates.example/pagine/utility/gestorecommesse/GestoreCommesse.exe"
+    Private Const UrlEseguibile As String = "https://updates.example/pagine/utility/gestorecommesse/GestoreCommesse.exe"
 
     ' Timeout brevi: e' un'operazione opzionale, non va a
     ' rallentare l'avvio dell'app se la rete e' lenta o morta. La GET
-    ' del firmware pesa decine di MB quindi gli concediamo piu' tempo.
+    ' dell'eseguibile pesa decine di MB quindi gli concediamo piu' tempo.
     Private Const TimeoutVersione As Integer = 8
-    Private Const TimeoutFirmware As Integer = 60
+    Private Const TimeoutEseguibile As Integer = 60
 
 #End Region
 
@@ -236,7 +236,7 @@ Public Module M18_AutoUpdate
 #End Region
 
     ''' <summary>
-    ''' Scarica un controllo del firmware remoto e, se piu' recente
+    ''' Scarica la versione remota e, se piu' recente
     ''' della versione compilata, popola EsitoControllo. In caso di
     ''' problemi di rete ritorna con campo Errore
     ''' valorizzato e AggiornamentoDisponibile = False.
@@ -244,7 +244,7 @@ Public Module M18_AutoUpdate
     Public Async Function ControllaAggiornamentiAsync() As Task(Of EsitoControllo)
 
         Dim es As New EsitoControllo With {
-            .VersioneLocale = "20260520.1551",
+            .VersioneLocale = VersioneApplicazione,
             .AggiornamentoDisponibile = False
         }
 
@@ -272,7 +272,7 @@ Public Module M18_AutoUpdate
 
         es.VersioneRemota = versioneRemota
 
-        If VersioneRemotaPiuRecente(versioneRemota, "20260520.1551") Then
+        If VersioneRemotaPiuRecente(versioneRemota, VersioneApplicazione) Then
             es.AggiornamentoDisponibile = True
             es.Messaggio = "Nuova versione disponibile."
         Else
@@ -287,7 +287,7 @@ Public Module M18_AutoUpdate
     ' ------------------------------------------------------------------
 
     ''' <summary>
-    ''' Scarica il firmware remoto in %TEMP% e lancia lo script di
+    ''' Scarica l'eseguibile remoto in %TEMP% e lancia lo script di
     ''' sostituzione. Ritorna False se l'app andr&#224; a chiudersi
     ''' perch&#233; un update sta per essere applicato; True in caso di
     ''' annullamento/errore (l'app resta aperta).
@@ -343,8 +343,8 @@ Public Module M18_AutoUpdate
         Try
 
             Using hc As New HttpClient()
-                hc.Timeout = TimeSpan.FromSeconds(TimeoutFirmware)
-                Dim bytes As Byte() = Await hc.GetByteArrayAsync(UrlFirmware)
+                hc.Timeout = TimeSpan.FromSeconds(TimeoutEseguibile)
+                Dim bytes As Byte() = Await hc.GetByteArrayAsync(UrlEseguibile)
                 File.WriteAllBytes(percorsoTemp, bytes)
             End Using
 

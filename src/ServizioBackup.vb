@@ -9,7 +9,7 @@ Public Class ServizioBackup
     Private dataUltimoCiclo As DateTime = DateTime.MinValue
 
     Public Sub New()
-        ServiceName = "GestoreCommesseSvc"
+        ServiceName = M14_GestioneServizio.NomeServizio
         CanStop = True
         CanShutdown = True
         CanPauseAndContinue = False
