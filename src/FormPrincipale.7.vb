@@ -65,8 +65,7 @@ Partial Public Class FormPrincipale
         Try
             ' The threshold is exactly 30 days before the current local time, including the time
             ' of day. Run at 15:00, it removes logs older than 15:00 thirty days earlier.
-            Dim soglia As DateTime = DateTime.Now
-            Dim cancellate As Long = Await M08_DatabaseZone.RimuoviLogPrimaDi(soglia.AddDays(-30))
+            Dim cancellate As Long = Await M08_DatabaseZone.RimuoviLogPrimaDi(DateTime.Now.AddDays(-30))
             lblStato.Text = "Log rimossi (> 30 giorni): " & cancellate.ToString()
             ' CaricaLogDaDb reports its own read errors, so the Catch here only sees failures from
             ' the delete.

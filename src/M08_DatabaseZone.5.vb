@@ -16,11 +16,10 @@ Partial Public Module M08_DatabaseZone
                     cmd.Parameters.AddWithValue("@data", DateTime.Now)
                     cmd.Parameters.AddWithValue("@pc", Environment.MachineName)
                     cmd.Parameters.AddWithValue("@utente", Environment.UserName)
-                    ' A Nothing argument is stored as NULL. The cast to Object lets both branches
-                    ' of If share one type.
-                    cmd.Parameters.AddWithValue("@chiave", If(chiaveModificata, CType(DBNull.Value, Object)))
-                    cmd.Parameters.AddWithValue("@prec", If(valorePrecedente, CType(DBNull.Value, Object)))
-                    cmd.Parameters.AddWithValue("@nuovo", If(valoreNuovo, CType(DBNull.Value, Object)))
+                    ' A Nothing argument is stored as NULL.
+                    cmd.Parameters.AddWithValue("@chiave", If(chiaveModificata, DBNull.Value))
+                    cmd.Parameters.AddWithValue("@prec", If(valorePrecedente, DBNull.Value))
+                    cmd.Parameters.AddWithValue("@nuovo", If(valoreNuovo, DBNull.Value))
                     Await cmd.ExecuteNonQueryAsync()
                 End Using
             End Using

@@ -120,13 +120,13 @@ Partial Public Module M08_DatabaseZone
                 ' A date equal to DateTime.MinValue is written as NULL. This is the inverse of the
                 ' reader's mapping.
                 cmd.Parameters.AddWithValue("@workmod",
-                    If(r.WorkzoneUltimaMod = DateTime.MinValue, DBNull.Value, CObj(r.WorkzoneUltimaMod)))
+                    If(r.WorkzoneUltimaMod = DateTime.MinValue, DBNull.Value, r.WorkzoneUltimaMod))
                 cmd.Parameters.AddWithValue("@workbk",
-                    If(r.WorkzoneDataBackup = DateTime.MinValue, DBNull.Value, CObj(r.WorkzoneDataBackup)))
+                    If(r.WorkzoneDataBackup = DateTime.MinValue, DBNull.Value, r.WorkzoneDataBackup))
                 cmd.Parameters.AddWithValue("@okbk",
-                    If(r.UltimoBackupRiuscito = DateTime.MinValue, DBNull.Value, CObj(r.UltimoBackupRiuscito)))
+                    If(r.UltimoBackupRiuscito = DateTime.MinValue, DBNull.Value, r.UltimoBackupRiuscito))
                 cmd.Parameters.AddWithValue("@tent",
-                    If(r.UltimoTentativo = DateTime.MinValue, DBNull.Value, CObj(r.UltimoTentativo)))
+                    If(r.UltimoTentativo = DateTime.MinValue, DBNull.Value, r.UltimoTentativo))
                 cmd.Parameters.AddWithValue("@fall", r.TentativiFalliti)
                 ' Only Nothing becomes NULL; an empty string is stored as empty. The reader turns
                 ' NULL into "", so after one read and write a NULL message is stored as "".

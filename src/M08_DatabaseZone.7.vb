@@ -193,7 +193,7 @@ Partial Public Module M08_DatabaseZone
             cmd.Parameters.AddWithValue("@nome_zona", zona.NomeZona)
             ' Date.MinValue marks an unknown modification time and is stored as NULL instead of a
             ' real date.
-            cmd.Parameters.AddWithValue("@ultima_modifica", If(zona.UltimaModifica = Date.MinValue, CType(DBNull.Value, Object), CType(zona.UltimaModifica, Object)))
+            cmd.Parameters.AddWithValue("@ultima_modifica", If(zona.UltimaModifica = Date.MinValue, DBNull.Value, zona.UltimaModifica))
             cmd.Parameters.AddWithValue("@dimensione_byte", zona.DimensioneByte)
             cmd.Parameters.AddWithValue("@ultimo_aggiornamento", zona.UltimoAggiornamento)
 

@@ -157,7 +157,7 @@ Partial Public Module M08_DatabaseZone
             cmd.Parameters.AddWithValue("@nuovo", nuovoProprietario)
             cmd.Parameters.AddWithValue("@nuovo_unc", nuovoPercorsoUnc)
             cmd.Parameters.AddWithValue("@ultima_modifica",
-                If(nuovaUltimaModifica = DateTime.MinValue, DirectCast(DBNull.Value, Object), nuovaUltimaModifica))
+                If(nuovaUltimaModifica = DateTime.MinValue, DBNull.Value, nuovaUltimaModifica))
             cmd.Parameters.AddWithValue("@adesso", DateTime.Now)
             cmd.Parameters.AddWithValue("@vecchio", proprietarioOriginale)
             cmd.Parameters.AddWithValue("@commessa", commessa)

@@ -41,8 +41,7 @@ Public Module M09_ScansioneZone
         Dim iniPath As String = IO.Path.Combine(cartellaCorrente, NomeFileMarkerZona)
         If IO.File.Exists(iniPath) Then
             Try
-                Dim ultMod As Date = IO.File.GetLastWriteTime(iniPath)
-                zoneTrovate.Add((cartellaCorrente, ultMod))
+                zoneTrovate.Add((cartellaCorrente, IO.File.GetLastWriteTime(iniPath)))
             Catch ex As Exception
                 Log(logRiga, $"Lettura {iniPath} fallita: {ex.Message}")
             End Try
@@ -165,9 +164,7 @@ Public Module M09_ScansioneZone
                     TrovaZoneRicorsivo(commessa, 0, zoneTrovate, logRiga)
 
                     For Each z In zoneTrovate
-                        Dim zonaPath As String = z.Path
-                        Dim zonaUlt As Date = z.UltimaModifica
-                        Dim rel As String = CalcolaPercorsoRelativo(PercorsoUncCondiviso, zonaPath)
+                        Dim rel As String = CalcolaPercorsoRelativo(PercorsoUncCondiviso, z.Path)
                         Dim sotto As String = CalcolaSottoCartelle(rel)
 
                         Dim rec As New ZonaIndicizzata() With {
@@ -176,8 +173,8 @@ Public Module M09_ScansioneZone
                             .Commessa = nomeCommessa,
                             .PercorsoRelativo = rel,
                             .SottoCartelle = sotto,
-                            .NomeZona = IO.Path.GetFileName(zonaPath),
-                            .UltimaModifica = zonaUlt,
+                            .NomeZona = IO.Path.GetFileName(z.Path),
+                            .UltimaModifica = z.UltimaModifica,
                             .DimensioneByte = 0L,
                             .UltimoAggiornamento = inizio
                         }

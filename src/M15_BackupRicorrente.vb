@@ -567,8 +567,7 @@ Public Module M15_BackupRicorrente
         ' C:\Work\111\222 becomes "111/222".
         Dim radPulita As String = radice.TrimEnd(IO.Path.DirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
         If completo.StartsWith(radPulita, StringComparison.OrdinalIgnoreCase) Then
-            Dim rel As String = completo.Substring(radPulita.Length).Replace(IO.Path.DirectorySeparatorChar, "/"c)
-            Return rel
+            Return completo.Substring(radPulita.Length).Replace(IO.Path.DirectorySeparatorChar, "/"c)
         End If
         Return completo
     End Function
