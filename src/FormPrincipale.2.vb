@@ -111,12 +111,6 @@ Partial Public Class FormPrincipale
         Me.Close()
     End Sub
 
-    '------------------------------------------
-    '#Event: Click pulsante
-    '
-    '#Return: 
-    '	() : Void  
-    '------------------------------------------
     Private Sub btnPulisciLogAgente_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnPulisciLogAgente.Click
         txtLogAgente.Clear()
         ' The duplicate tracking is reset together with the text. Otherwise the next repeated
@@ -131,15 +125,6 @@ Partial Public Class FormPrincipale
 
 #Region "Gestione log e stato agente silenzioso"
 
-    '------------------------------------------
-    '#Function: Aggiorna stato agente sicuro
-    '
-    '#Params:
-    '	testo (parametro) : String [ByVal]
-    '
-    '#Return: 
-    '	() : Void  
-    '------------------------------------------
     Private Sub AggiornaStatoAgente(ByVal testo As String)
         If Me.InvokeRequired Then
             ' BeginInvoke queues the call without making the worker thread wait for the UI,
@@ -150,15 +135,6 @@ Partial Public Class FormPrincipale
         lblStatoAgenteCorrente.Text = testo
     End Sub
 
-    '------------------------------------------
-    '#Function: Accoda log agente sicuro
-    '
-    '#Params:
-    '	testo (parametro) : String [ByVal]
-    '
-    '#Return: 
-    '	() : Void  
-    '------------------------------------------
     Private Sub AccodaLogAgenteSicuro(ByVal testo As String)
         If Me.InvokeRequired Then
             Me.BeginInvoke(New Action(Of String)(AddressOf AccodaLogAgenteSicuro), testo)
@@ -179,12 +155,6 @@ Partial Public Class FormPrincipale
         End If
     End Sub
 
-    '------------------------------------------
-    '#Function: Aggiorna ultima riga duplicato
-    '
-    '#Return: 
-    '	() : Void  
-    '------------------------------------------
     Private Sub AggiornaUltimaRigaDuplicato()
         Dim contenuto As String = txtLogAgente.Text
         Dim newline As String = Environment.NewLine
@@ -213,12 +183,6 @@ Partial Public Class FormPrincipale
         End If
     End Sub
 
-    '------------------------------------------
-    '#Function: Configura timer scansione zone
-    '
-    '#Return: 
-    '	() : Void  
-    '------------------------------------------
     Private Sub ConfiguraTimerScansioneZone()
         ' The timer is stopped first, so a new interval starts counting from now and a
         ' disabled interval leaves the timer stopped.
@@ -242,12 +206,6 @@ Partial Public Class FormPrincipale
 
 #Region "Popolamento controlli con la configurazione"
 
-    '------------------------------------------
-    '#Function: Popola campi configurazione
-    '
-    '#Return: 
-    '	() : Void  
-    '------------------------------------------
     Private Sub PopolaCampiConfigurazione()
         txtCartellaProgetti.Text = CartellaProgetti
         txtCartellaTemporanea.Text = CartellaTemporaneaLocale
@@ -407,12 +365,6 @@ Partial Public Class FormPrincipale
         End If
     End Sub
 
-    '------------------------------------------
-    '#Function: Aggiorna indicatori leggeri
-    '
-    '#Return: 
-    '	() : Void  
-    '------------------------------------------
     Private Sub AggiornaIndicatoriLeggeri()
         ' The handlers are called directly with a Nothing sender, which they do not use, to
         ' recolor the indicators from the current text.
@@ -436,15 +388,6 @@ Partial Public Class FormPrincipale
         toolTipConfig.SetToolTip(indicatore, esito.Messaggio)
     End Sub
 
-    '------------------------------------------
-    '#Function: Imposta tutti indicatori
-    '
-    '#Params:
-    '	colore (parametro) : Color [ByVal]
-    '
-    '#Return: 
-    '	() : Void  
-    '------------------------------------------
     Private Sub ImpostaTuttiIndicatori(ByVal colore As System.Drawing.Color)
         indCartellaProgetti.BackColor = colore
         indCartellaTemporanea.BackColor = colore
@@ -458,12 +401,6 @@ Partial Public Class FormPrincipale
 
 #Region "Salvataggio configurazione dalla UI"
 
-    '------------------------------------------
-    '#Function: Aggiorna configurazione da ui
-    '
-    '#Return: 
-    '	() : Void  
-    '------------------------------------------
     Private Sub AggiornaConfigurazioneDaUi()
         CartellaProgetti = txtCartellaProgetti.Text.Trim()
         CartellaTemporaneaLocale = txtCartellaTemporanea.Text.Trim()
@@ -604,12 +541,6 @@ Partial Public Class FormPrincipale
 
 #Region "Vincoli operativi e stato UI"
 
-    '------------------------------------------
-    '#Function: Controlla requisiti operativi
-    '
-    '#Return: 
-    '	String  
-    '------------------------------------------
     Private Function ControllaRequisitiOperativi() As String
         ' The projects folder must already exist, while the temporary and destination folders
         ' are created on demand.
@@ -699,17 +630,6 @@ Partial Public Class FormPrincipale
 
 #Region "Conversioni e clamp"
 
-    '------------------------------------------
-    '#Function: Clamp valore
-    '
-    '#Params:
-    '	valore (parametro) : Int32 [ByVal]
-    '	minimo (parametro) : Int32 [ByVal]
-    '	massimo (parametro) : Int32 [ByVal]
-    '
-    '#Return: 
-    '	Decimal  
-    '------------------------------------------
     Private Function ClampValore(ByVal valore As Integer, ByVal minimo As Integer, ByVal massimo As Integer) As Decimal
         ' The result is Decimal so it can go straight into a NumericUpDown.Value.
         If valore < minimo Then Return minimo
@@ -719,15 +639,6 @@ Partial Public Class FormPrincipale
 
 #End Region
 
-    '------------------------------------------
-    '#Function: Aggiorna etichetta postazione corrente
-    '
-    '#Params:
-    '	postazioni (parametro) : List(Of Postazione) [ByVal]
-    '
-    '#Return: 
-    '	() : Void  
-    '------------------------------------------
     Private Sub AggiornaEtichettaPostazioneCorrente(ByVal postazioni As List(Of M08_DatabaseZone.Postazione))
         ' This PC is found by a case-insensitive match between the stored PC name and
         ' NomePcEffettivo.
@@ -745,16 +656,6 @@ Partial Public Class FormPrincipale
         End If
     End Sub
 
-    '------------------------------------------
-    '#Function: Btn aggiungi postazione corrente click
-    '
-    '#Params:
-    '	sender (parametro) : Object [ByVal]
-    '	e (parametro) : EventArgs [ByVal]
-    '
-    '#Return: 
-    '	() : Void  
-    '------------------------------------------
     Private Sub btnAggiungiPostazioneCorrente_Click(sender As Object, e As EventArgs) Handles btnAggiungiPostazioneCorrente.Click
 
         ' Se la postazione esiste gia' in griglia, seleziona quella riga
