@@ -319,8 +319,8 @@ Partial Public Class FormPrincipale
         ' in DB e, se caricate, ripopola i campi UI.
         If Not String.IsNullOrEmpty(M00_Avvio.MySqlPasswordCifrata) Then
             ' Settings stored in the database can only be read once an encrypted MySQL password
-            ' exists. When they load, the fields are filled again, replacing the values shown at
-            ' 259.
+            ' exists. When they load, the fields are filled again, replacing the values shown
+            ' above.
             Dim caricato As Boolean = Await M01_Configurazione.CaricaConfigurazioneDaDb()
             If caricato Then
                 PopolaCampiConfigurazione()

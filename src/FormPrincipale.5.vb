@@ -12,7 +12,7 @@ Partial Public Class FormPrincipale
         AggiornaConfigurazioneDaUi()
 
         ' GestionePassword: l'utente puo' aver appena digitato una nuova password in
-        ' chiaro. Prima delle operazioni MySQL la cifriamo cosi' MySqlHelper riesce a
+        ' chiaro. Prima delle operazioni MySQL la cifriamo cosi' CostruisciConnectionString riesce a
         ' decifrarla. Se l'utente apre il pannello e non cambia nulla, MySqlPasswordCifrata
         ' resta invariata.
         Dim passwordCifrataOriginale As String = M00_Avvio.MySqlPasswordCifrata
@@ -174,7 +174,7 @@ Partial Public Class FormPrincipale
         AggiornaConfigurazioneDaUi()
 
         ' GestionePassword: se l'utente ha appena digitato una nuova password in
-        ' chiaro nella casella, la cifriamo al volo prima del test cosi' MySqlHelper
+        ' chiaro nella casella, la cifriamo al volo prima del test cosi' CostruisciConnectionString
         ' riesce a decifrarla.
         Dim passwordCifrataOriginale As String = M00_Avvio.MySqlPasswordCifrata
         ' This follows the same rule as initialization: a non-empty box is encrypted temporarily,

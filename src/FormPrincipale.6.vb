@@ -45,7 +45,7 @@ Partial Public Class FormPrincipale
             ApplicaAvvioWindows()
 
             ' Logga le differenze DOPO il salvataggio su DB cosi'
-            ' sistema_log entra davvero in MySQL.
+            ' log_configurazione entra davvero in MySQL.
             Dim numDifferenze As Integer = 0
             ' A logging failure is swallowed and leaves numDifferenze at 0, so it never turns a
             ' completed save into an error.
@@ -71,7 +71,7 @@ Partial Public Class FormPrincipale
 
 #End Region
 
-#Region "Tab Verifica Backup"
+#Region "Tab Backup Compressi"
 
 #Region "Scansione cartella progetti (thread interface)"
 

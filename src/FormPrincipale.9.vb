@@ -74,7 +74,7 @@ Partial Public Class FormPrincipale
 
     End Function
 
-    #Region "Tab Configurazione - Backup ricorrente (M15)"
+    #Region "Tab Backup ricorrenti (M15)"
 
     Private Async Sub btnSalvaConfigBackupRicorrente_Click(sender As Object, e As EventArgs) Handles btnSalvaConfigBackupRicorrente.Click
 

@@ -4,7 +4,7 @@ Partial Public Module M08_DatabaseZone
 
 
     '   ===============================================================
-    '   SEZIONE 1: CONNESSIONE
+    '   CONNESSIONE
     '   ===============================================================
 
     ''' <summary>
@@ -49,15 +49,15 @@ Partial Public Module M08_DatabaseZone
 
 
     '   ===============================================================
-    '   SEZIONE 2: SCHEMA
+    '   SCHEMA
     '   ===============================================================
 
     ''' <summary>
     ''' Crea le tabelle dell'app se non esistono.
     ''' Idempotente: si può chiamare ad ogni avvio.
     ''' Gestisce anche la migrazione dello schema: se zone_index esiste
-    ''' ma senza la colonna percorso_relativo (DB pre-v19), la aggiunge
-    ''' e svuota la tabella per costringere lo slave a fare un full.
+    ''' ma senza la colonna percorso_relativo (DB precedenti), la aggiunge
+    ''' e la valorizza per le righe esistenti.
     ''' </summary>
     Public Async Function AssicuraSchema() As Task
 
@@ -127,7 +127,7 @@ Partial Public Module M08_DatabaseZone
         sqlConfig &= String.Format("    PRIMARY KEY (nome_pc, chiave){0}", vbCrLf)
         sqlConfig &= ") ENGINE=InnoDB DEFAULT CHARSET=utf8mb4"
 
-        '   - log_backup      : PER RACCOGLIERE LOGS (M19).
+        '   - log_backup      : PER RACCOGLIERE LOGS.
         Dim sqlLogBackup As String = ""
         sqlLogBackup &= String.Format("CREATE TABLE IF NOT EXISTS log_backup ({0}", vbCrLf)
         sqlLogBackup &= String.Format("    id BIGINT AUTO_INCREMENT PRIMARY KEY,{0}", vbCrLf)
@@ -184,11 +184,8 @@ Partial Public Module M08_DatabaseZone
         sqlLogScansione &= String.Format("    KEY idx_pc (nome_pc){0}", vbCrLf)
         sqlLogScansione &= ") ENGINE=InnoDB DEFAULT CHARSET=utf8mb4"
 
-        '   `backup_ricorrente_zone` — Tracciamento stati zona Master
-        '   Usato in M14 per:
-        '     * recentissime prime partire
-        '     * abbandonate dopo se non vengono mai caricate
-        '     * statiche le più in basso
+        '   `backup_ricorrente_zone` — Tracciamento stati zona
+        '   Usato dal backup ricorrente (M15).
         '   Chiave primaria (nome_pc, commessa, percorso_relativo): una riga per zona.
         '   Tiene traccia anche delle zone che NON sono
         '   mai state backupate o hanno fallito tutti i tentativi.
@@ -211,7 +208,7 @@ Partial Public Module M08_DatabaseZone
         sqlBkRicorrenteZone &= String.Format("    KEY idx_ultimo_backup (ultimo_backup_riuscito){0}", vbCrLf)
         sqlBkRicorrenteZone &= ") ENGINE=InnoDB DEFAULT CHARSET=utf8mb4"
 
-        '   `log_configurazione` — storico modifiche configurazioni app (M11/M13)
+        '   `log_configurazione` — storico modifiche configurazioni app
         Dim sqlLogConfig As String = ""
         sqlLogConfig &= String.Format("CREATE TABLE IF NOT EXISTS log_configurazione ({0}", vbCrLf)
         sqlLogConfig &= String.Format("    id BIGINT AUTO_INCREMENT PRIMARY KEY,{0}", vbCrLf)
@@ -246,7 +243,7 @@ Partial Public Module M08_DatabaseZone
                 End Using
             Next
 
-            '   Migrazione per DB pre-v19 che aveva zone_index senza percorso_relativo.
+            '   Migrazione per i DB precedenti, con zone_index senza percorso_relativo.
             '   Idempotente: se la colonna esiste già, non fa nulla.
             Await MigraSchemaPercorsoRelativo(con)
         End Using
@@ -254,7 +251,7 @@ Partial Public Module M08_DatabaseZone
     End Function
 
     '   ===============================================================
-    '   SEZIONE 3: POSTAZIONI
+    '   POSTAZIONI
     '   ===============================================================
 
     ''' <summary>

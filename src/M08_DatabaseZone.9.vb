@@ -7,7 +7,7 @@ Imports MySqlConnector
 Partial Public Module M08_DatabaseZone
 
     '==========================================================
-    ' SEZIONE 7 — SUPERSTITI (lettura)
+    ' SUPERSTITI (lettura)
     '==========================================================
 
     ''' <summary>

@@ -6,8 +6,8 @@ Partial Public Module M08_DatabaseZone
     ' ------------------------------------------------------------------
     ' M08_DatabaseZone - Database relazionale per la gestione e la
     ' tracciabilita delle commesse/zone e delle postazioni.
-    ' Parte 1: modello dati, connessione e controllo schema.
-    ' Le operazioni sulle postazioni e i log sono nei file successivi.
+    ' Qui: modello dati, connessione e controllo schema.
+    ' Le operazioni sulle postazioni, sulle zone e i log sono negli altri file del modulo.
     ' ------------------------------------------------------------------
 
 #Region "Modello dati"
@@ -33,10 +33,10 @@ Partial Public Module M08_DatabaseZone
 
     ' Stato di esecuzione del backup ricorrente per una zona dell'archivio.
     ' Lega la zona (commessa/percorso relativo/nome) a quanto tracciato dal
-    ' module_auto_backup v2: ultime modifiche e data di backup della workzone al
+    ' backup ricorrente (M15): ultime modifiche e data di backup della workzone al
     ' momento dell'ultimo backup riuscito, esito dell'ultimo tentativo, archivio
-    ' di destinazione. NomePc resta indicativo: lo stato e' condiviso fra le
-    ' postazioni. La chiave e' (commessa, percorso_relativo, nome_zona).
+    ' di destinazione. La chiave e' (nome_pc, commessa, percorso_relativo): ogni
+    ' postazione ha il proprio stato.
     Public Class BackupRicorrenteZona
         Public Property NomePc As String
         Public Property Commessa As String

@@ -8,18 +8,20 @@ Imports System.Text.Json.Serialization
 Public Module M10_PonteJavaScript
 
     ' ============================================================
-    ' 10_PonteJavaScript — Ponte di comunicazione con il frontend
+    ' M10_PonteJavaScript — Ponte di comunicazione con il frontend
     '
     ' Gestisce esclusivamente la serializzazione e la
     ' deserializzazione JSON dei messaggi scambiati tra Visual
-    ' Basic e l'interfaccia web (F00_InterfacciaWeb.html) via
+    ' Basic e l'interfaccia web (Risorse/index.html) via
     ' WebView2. Non riceve eventi, non contiene logica di
     ' business, non esegue chiamate di rete: e' una libreria
-    ' di supporto utilizzata dal Form (09_Interfaccia).
+    ' di supporto utilizzata dal Form (FormPrincipale).
     '
     ' Direzione Frontend → Backend:
-    '   {"azione":"eseguiScansione","dati":null}
-    '   {"azione":"ricerca","dati":{...FiltriRicerca...}}
+    '   {"azione":"richiediIdentita"}
+    '   {"azione":"cerca","dati":{...FiltriRicerca...}}
+    '   {"azione":"aggiornaIndice"}
+    '   {"azione":"richiediSpostamento","dati":{...RichiestaSpostamento...}}
     '
     ' Direzione Backend → Frontend:
     '   {"tipo":"identita","dati":{"nomeUtente":"..."}}
@@ -33,7 +35,7 @@ Public Module M10_PonteJavaScript
     '     "fileSuperstiti":0,"durataMs":84512}}
     '
     ' Dipendenze: System.Text.Json
-    ' Dipendenze da moduli interni: 08_DatabaseZone, 11_SpostamentoZona
+    ' Dipendenze da moduli interni: M08_DatabaseZone, M11_SpostamentoZona
     ' ============================================================
 
     Public ReadOnly OpzioniJson As New JsonSerializerOptions With {

@@ -1,7 +1,7 @@
 Imports System.ServiceProcess
 
 ''' <summary>
-''' Modulo 14: gestione del servizio Windows GestoreCommesseSvc.
+''' Gestione del servizio Windows GestoreCommesseSvc.
 ''' Wrapper per comandi sc.exe + classe ServiceController per leggere lo stato.
 '''
 ''' Le operazioni di install/disinstall richiedono privilegi admin e vengono

@@ -22,11 +22,11 @@ Imports GestoreCommesse.M00_Avvio
 '''   - Eseguo backup in sequenza (no parallelismo: il server non regge e
 '''     rischia di danneggiare gli archivi). Per ogni backup ATTESA il
 '''     completamento prima di passare al successivo.
-'''   - Al termine scrivo una riga in tab_backup_scansione che l'applicazione
+'''   - Al termine scrivo una riga in log_scansione che l'applicazione
 '''     legge la mattina successiva per mostrare all'utente l'esito
 '''     del backup notturno.
 '''
-''' Lo stato per-zona vive in tab_backup_ricorrente.
+''' Lo stato per-zona vive in backup_ricorrente_zone.
 ''' </summary>
 Public Module M15_BackupRicorrente
 
@@ -59,8 +59,8 @@ Public Module M15_BackupRicorrente
 
     ''' <summary>
     ''' Esegue un ciclo completo di backup incrementale. Progredisce in
-    ''' sequenza, aggiornando lo stato per-zona in tab_backup_ricorrente
-    ''' e loggando la sintesi in tab_backup_scansione al termine.
+    ''' sequenza, aggiornando lo stato per-zona in backup_ricorrente_zone
+    ''' e loggando la sintesi in log_scansione al termine.
     ''' 
     ''' logRiga: chiamato ad ogni riga di progresso, per alimentare una
     ''' UI (es. barra stato nella maschera backup). Opzionale.
@@ -89,7 +89,7 @@ Public Module M15_BackupRicorrente
         End If
 
         ' Here the database itself is unusable, so unlike the other early exits nothing is written
-        ' to tab_backup_scansione.
+        ' to log_scansione.
         If String.IsNullOrEmpty(MySqlPasswordCifrata) Then
             ' Senza DB non possiamo tenere stato per-zona e non possiamo
             ' scrivere lo storico per la banda mattina. Meglio fermarsi.
@@ -397,8 +397,8 @@ Public Module M15_BackupRicorrente
             nuovo.UltimoBackupRiuscito = If(statoPrecedente Is Nothing,
                                             DateTime.MinValue,
                                             statoPrecedente.UltimoBackupRiuscito)
-            ' A first-ever failure writes MinValue, which the check at 197 treats as never backed
-            ' up.
+            ' A first-ever failure writes MinValue, which EseguiCicloNotturno treats as never
+            ' backed up.
             nuovo.WorkzoneDataBackup = If(statoPrecedente Is Nothing,
                                             DateTime.MinValue,
                                             statoPrecedente.WorkzoneDataBackup)

@@ -1,11 +1,11 @@
 Imports System.IO
 
 ''' <summary>
-''' M16 - Auto-installer user-space: modello Unity Hub / Discord.
+''' Auto-installer user-space: modello Unity Hub / Discord.
 '''
 ''' Cosa fa:
 '''   - L'app puo' girare sia in modalita' "standalone" (folder estratto) sia
-'''     gia' installata. All'avvio, la schermata di login verifica con
+'''     gia' installata. All'avvio, ProponiInstallazione verifica con
 '''     <see cref="StaGirandoDaInstallazione"/> se sta girando dalla posizione
 '''     definitiva; se no, chiede all'utente se vuole installarla.
 '''   - L'installazione copia l'intera cartella di pubblicazione in
@@ -16,14 +16,13 @@ Imports System.IO
 ''' Modello di installazione lato utente (PC di una collega non-tecnica):
 '''   1. La collega riceve una cartella ZIP della pubblicazione.
 '''   2. Estrae in <c>C:\Users\X\Desktop\GestoreCommesse\</c> (o ovunque).
-'''   3. Al primo doppio-click, l'app gira in modalita' standalone e fa partire
-'''      il wizard di setup database + admin. Alla fine del wizard chiede
+'''   3. Al primo doppio-click, l'app gira in modalita' standalone e chiede
 '''      "Vuoi installare?". Al click sul Si, la cartella viene copiata in
 '''      AppData e l'exe lanciato dalla nuova posizione.
 '''   4. Da quel momento, l'icona vive nel menu Start dell'utente e la
 '''      cartella originale puo' essere cancellata.
 '''   5. Per installare il servizio di backup notturno c'e' un pulsante
-'''      apposito nella schermata Impostazioni dell'app (non richiede admin).
+'''      apposito nella tab Backup ricorrenti dell'app (prompt UAC).
 ''' </summary>
 Public Module M16_AutoInstaller
 

@@ -3,7 +3,7 @@ Imports System.Reflection
 Imports System.Security.Cryptography
 
 ''' <summary>
-''' M17 - Estrazione idempotente degli asset embedded dall'exe.
+''' Estrazione idempotente degli asset embedded dall'exe.
 '''
 ''' Strategia "single-file extraction":
 '''   - Le dipendenze native finiscono come EmbeddedResource: il framework
@@ -13,7 +13,7 @@ Imports System.Security.Cryptography
 '''     <c>SHA256</c> della risorsa con quello del file gia estratto,
 '''     ri-scrive solo se le firme differiscono o se il file manca.
 '''   - Niente MSIX (no AppxManifest, no Windows 10 1809+): distribuiamo come
-'''     folder piano, scaricabile da qualunque PC con .NET 10 installato.
+'''     folder piano, scaricabile da qualunque PC con .NET Framework 4.8 installato.
 ''' </summary>
 Public Module M17_BundleEstrazione
 
@@ -46,7 +46,7 @@ Public Module M17_BundleEstrazione
         ' need write access there.
         Dim cartellaBase As String = AppDomain.CurrentDomain.BaseDirectory
 
-        ' Estrazione in `<cartellaBase>/Strumenti/...` (es. wkhtmltopdf.exe)
+        ' Estrazione in `<cartellaBase>/Strumenti/...` (es. 7zip\7z.exe)
         Dim destStrumenti As String = Path.Combine(cartellaBase, "Strumenti")
         ' Strumenti files are compared one by one by hash. Changes here do not affect the return
         ' value and do not clear the WebView2 cache.

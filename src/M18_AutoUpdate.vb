@@ -3,7 +3,7 @@ Imports System.Net.Http
 Imports System.Text.RegularExpressions
 
 ''' <summary>
-''' Modulo 18. Auto-aggiornamento del client desktop contro l'eseguibile
+''' Auto-aggiornamento del client desktop contro l'eseguibile
 ''' pubblicato sul sito. Fa una GET verso la pagina versione.php,
 ''' confronta la versione restituita con quella compilata nel client
 ''' e - se piu' recente - propone all'utente il download della nuova EXE.
@@ -14,9 +14,9 @@ Imports System.Text.RegularExpressions
 ''' --post-update e si auto-cancella al termine.
 '''
 ''' Coerenza col resto:
-''' &#2022; Non vengono mai mostrate eccezioni di rete durante il controllo:
+''' - Non vengono mai mostrate eccezioni di rete durante il controllo:
 '''   l'errore viene riportato nel campo Errore dell'esito. Meglio
-'''   perdere un aggiornamento che mostrare un&#39;errore di rete a chi avviava
+'''   perdere un aggiornamento che mostrare un'errore di rete a chi avviava
 '''   una commessa.
 ''' </summary>
 Public Module M18_AutoUpdate
@@ -27,7 +27,7 @@ Public Module M18_AutoUpdate
     ' URL canonici della versione e dell'eseguibile. Aggiornare qui se si sposta
     ' la pagina sul sito. La risposta e' un breve HTML generato da
     ' versione.php; per estrarre la versione si cerca il primo pattern
-    ' YYYYMMDD.HHMM ovunque nel testo, cos&#236; che sia robusto ad una
+    ' YYYYMMDD.HHMM ovunque nel testo, cosi' che sia robusto ad una
     ' eventuale modifica del markup di contorno.
     Private Const UrlVersione As String = "https://updates.example/pagine/utility/gestorecommesse/versione.php"
     Private Const UrlEseguibile As String = "https://updates.example/pagine/utility/gestorecommesse/GestoreCommesse.exe"
@@ -45,7 +45,7 @@ Public Module M18_AutoUpdate
 
     ''' <summary>
     ''' Esito del controllo di versione. I campi hanno senso solo se
-    ''' <see cref="AggiornamentoDisponibile"/> e' True o se l&#39;utente
+    ''' <see cref="AggiornamentoDisponibile"/> e' True o se l'utente
     ''' ha chiamato il controllo manualmente per leggere lo stato.
     ''' </summary>
     Public Class EsitoControllo
@@ -78,7 +78,7 @@ Public Module M18_AutoUpdate
     End Function
 
     ''' <summary>
-    ''' True se la versione remota e&#39; MAGGIORE strettamente di quella
+    ''' True se la versione remota e' MAGGIORE strettamente di quella
     ''' locale (formato YYYYMMDD.HHmm confrontabile come intero).
     ''' </summary>
     Private Function VersioneRemotaPiuRecente(ByVal remota As String, ByVal locale As String) As Boolean
@@ -99,7 +99,7 @@ Public Module M18_AutoUpdate
     ''' Scrive un bat/cmd che: aspetta che il processo chiamante termini,
     ''' sostituisce il file eseguibile, rilancia la nuova versione. Lo
     ''' script viene eseguito detached via CMD: ne esce fuori subito anche
-    ''' l&#39;app corrente.
+    ''' l'app corrente.
     ''' </summary>
     Private Function PianificaSostituzione(ByVal percorsoSorgente As String,
                                            ByVal percorsoDestinazione As String,
@@ -184,7 +184,7 @@ Public Module M18_AutoUpdate
 
     ''' <summary>
     ''' Letture del flag salvato da SalvaServizioEraRunning. Default False
-    ''' se il registro non contiene nulla o se c&#39;&#232; un&#39;eccezione.
+    ''' se il registro non contiene nulla o se c'e' un'eccezione.
     ''' </summary>
     Public Function LeggiServizioEraRunning() As Boolean
 
@@ -203,7 +203,7 @@ Public Module M18_AutoUpdate
 
     ''' <summary>
     ''' Cancella il flag dal registro: chiamata dopo che il servizio e'
-    ''' stato riavviato, cos&#236; che un futuro avvio non lo consideri
+    ''' stato riavviato, cosi' che un futuro avvio non lo consideri
     ''' piu' rilevante.
     ''' </summary>
     Public Sub CancellaServizioEraRunning()
@@ -288,8 +288,8 @@ Public Module M18_AutoUpdate
 
     ''' <summary>
     ''' Scarica l'eseguibile remoto in %TEMP% e lancia lo script di
-    ''' sostituzione. Ritorna False se l'app andr&#224; a chiudersi
-    ''' perch&#233; un update sta per essere applicato; True in caso di
+    ''' sostituzione. Ritorna False se l'app andra' a chiudersi
+    ''' perche' un update sta per essere applicato; True in caso di
     ''' annullamento/errore (l'app resta aperta).
     ''' </summary>
     Public Async Function ScaricaEApplicaAsync(ByVal finestraPadre As Form,

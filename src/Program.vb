@@ -3,16 +3,16 @@ Imports System.ServiceProcess
 Imports System.Threading
 
 ''' <summary>
-''' Entry point dell&#39;applicazione. Sceglie tra:
-''' &#2022; modalita&#39; servizio silenzioso (`--servizio`): rilanciata dal
+''' Entry point dell'applicazione. Sceglie tra:
+''' - modalita' servizio silenzioso (`--servizio`): rilanciata dal
 '''   servizio Windows
-''' &#2022; modalita&#39; agente (`--agente`)
-''' &#2022; modalita&#39; UI normale: form principale
+''' - modalita' agente (`--agente`)
+''' - modalita' UI normale: form principale
 ''' </summary>
 Public Module Program
 
     ''' <summary>
-    ''' Nome del Mutex cross-sessione che serializza l&#39;avvio del client
+    ''' Nome del Mutex cross-sessione che serializza l'avvio del client
     ''' UI. Senza il mutex, ogni doppio click aprirebbe una nuova finestra.
     ''' Col mutex il secondo tentativo solleva il form esistente.
     ''' </summary>
@@ -114,8 +114,8 @@ Public Module Program
                 Return
             End If
 
-            ' Protegge da doppia istanza: se un&#39;altra copia di GestoreCommesse
-            ' e&#39; gia&#39; attiva, non aprire una nuova finestra
+            ' Protegge da doppia istanza: se un'altra copia di GestoreCommesse
+            ' e' gia' attiva, non aprire una nuova finestra
             ' ma chiede a quella esistente di mostrarsi ed esce pulita.
             Dim mutexCreato As Boolean
             mutexSingleInstance = New Mutex(True, NomeMutexSingleInstance, mutexCreato)
