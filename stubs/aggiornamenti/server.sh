@@ -1,8 +1,10 @@
 #!/usr/bin/env bash
 # Stand-in del server aggiornamenti (https://updates.example/pagine/utility/gestorecommesse/):
 # il server vero non e' raggiungibile. Fa puntare updates.example a 127.0.0.1 (/etc/hosts), crea
-# un certificato per quel nome, lo fa accettare al sistema e a Mono (update-ca-certificates, che
-# richiama cert-sync) e serve in HTTPS la cartella $GC_AGGIORNAMENTI (openssl s_server -WWW):
+# un certificato per quel nome, lo fa accettare al sistema (update-ca-certificates) e a Mono
+# (cert-sync a ogni avvio: quello che update-ca-certificates richiama, quando un certificato nuovo
+# sostituisce il vecchio con lo stesso nome, toglie anche il nuovo dallo store di Mono)
+# e serve in HTTPS la cartella $GC_AGGIORNAMENTI (openssl s_server -WWW):
 #   pagine/utility/gestorecommesse/versione.php    pagina con la versione tra altro testo
 #   pagine/utility/gestorecommesse/GestoreCommesse.exe
 # Uso: server.sh start [versione] | stop      (serve i privilegi di root)
@@ -32,6 +34,7 @@ start)
         cp "$base/server.crt" /usr/local/share/ca-certificates/gc-aggiornamenti.crt
         update-ca-certificates >/dev/null 2>&1
     fi
+    cert-sync /etc/ssl/certs/ca-certificates.crt >/dev/null 2>&1
     printf '<html><body>GestoreCommesse - versione pubblicata: %s</body></html>\n' "${2:-20991231.2359}" > "$pagine/versione.php"
     exe="$radice/src/bin/Debug/net48/GestoreCommesse.exe"
     [ -f "$exe" ] && cp "$exe" "$pagine/GestoreCommesse.exe"
