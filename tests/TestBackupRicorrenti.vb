@@ -121,6 +121,10 @@ Public Class TestBackupRicorrenti
         Dim programma = Path.Combine(radice, "programma")
         Dim origine = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "src", "bin", "Debug", "net48"))
         Process.Start("cp", "-r """ & origine & """ """ & programma & """").WaitForExit()
+        ' La copia parte senza i log di un servizio avviato prima dalla cartella del programma.
+        For Each logVecchio In Directory.GetFiles(programma, "servizio_*.log")
+            File.Delete(logVecchio)
+        Next
         M01_Configurazione.SalvaSuXml(Path.Combine(programma, "configurazione.xml"))
         CreaZona(M00_Avvio.CartellaProgetti, "700/ZonaNotte")
         M00_Avvio.AbilitaBackupNotturno = True
@@ -134,30 +138,35 @@ Public Class TestBackupRicorrenti
             .UseShellExecute = False, .WorkingDirectory = programma}
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
         Using host = Process.Start(psi)
-            host.WaitForExit(10000)
-            Dim logServizio = Path.Combine(programma, "servizio_" & Date.Now.ToString("yyyyMMdd") & ".log")
-            Dim limite = Date.Now.AddSeconds(240)
-            While Not (File.Exists(logServizio) AndAlso File.ReadAllText(logServizio).Contains("Configurazione non letta dal database"))
-                Assert.True(Date.Now < limite, "Il servizio non ha scritto nel log la configurazione non letta")
-                Thread.Sleep(2000)
-            End While
-            Comando("RENAME TABLE configurazione_app_ferma TO configurazione_app")
-            ' Il servizio rilegge la configurazione a ogni minuto: l'orario segue l'ora corrente.
-            While Not (File.Exists(logServizio) AndAlso File.ReadAllText(logServizio).Contains("Ciclo notturno: "))
-                Assert.True(Date.Now < limite, "Il servizio non ha eseguito il ciclo notturno")
-                Comando("UPDATE configurazione_app SET valore = @p0 WHERE chiave = 'OrarioBackupNotturno'", Date.Now.ToString("HH:mm"))
-                Thread.Sleep(2000)
-            End While
-            Assert.Contains("1 OK", File.ReadAllText(logServizio))
-            Assert.Single(ArchiviNas())
+            Try
+                host.WaitForExit(10000)
+                Dim logServizio = Path.Combine(programma, "servizio_" & Date.Now.ToString("yyyyMMdd") & ".log")
+                Dim limite = Date.Now.AddSeconds(240)
+                While Not (File.Exists(logServizio) AndAlso File.ReadAllText(logServizio).Contains("Configurazione non letta dal database"))
+                    Assert.True(Date.Now < limite, "Il servizio non ha scritto nel log la configurazione non letta")
+                    Thread.Sleep(2000)
+                End While
+                Comando("RENAME TABLE configurazione_app_ferma TO configurazione_app")
+                ' Il servizio rilegge la configurazione a ogni minuto: l'orario segue l'ora corrente.
+                While Not (File.Exists(logServizio) AndAlso File.ReadAllText(logServizio).Contains("Ciclo notturno: "))
+                    Assert.True(Date.Now < limite, "Il servizio non ha eseguito il ciclo notturno")
+                    Comando("UPDATE configurazione_app SET valore = @p0 WHERE chiave = 'OrarioBackupNotturno'", Date.Now.ToString("HH:mm"))
+                    Thread.Sleep(2000)
+                End While
+                Assert.Contains("1 OK", File.ReadAllText(logServizio))
+                Assert.Single(ArchiviNas())
 
-            Dim pid = CInt(File.ReadAllText(blocco).Trim())
-            Process.Start("kill", "-TERM " & pid.ToString()).WaitForExit()
-            Dim limiteStop = Date.Now.AddSeconds(20)
-            While Date.Now < limiteStop AndAlso Process.GetProcesses().Any(Function(p) p.Id = pid)
-                Thread.Sleep(200)
-            End While
-            Assert.False(Process.GetProcesses().Any(Function(p) p.Id = pid), "Il servizio non si e' fermato con SIGTERM")
+                Dim pid = CInt(File.ReadAllText(blocco).Trim())
+                Process.Start("kill", "-TERM " & pid.ToString()).WaitForExit()
+                Dim limiteStop = Date.Now.AddSeconds(20)
+                While Date.Now < limiteStop AndAlso Process.GetProcesses().Any(Function(p) p.Id = pid)
+                    Thread.Sleep(200)
+                End While
+                Assert.False(Process.GetProcesses().Any(Function(p) p.Id = pid), "Il servizio non si e' fermato con SIGTERM")
+            Finally
+                ' Anche dopo un assert fallito non resta vivo il mono-service avviato qui.
+                If File.Exists(blocco) Then Process.Start("kill", "-KILL " & File.ReadAllText(blocco).Trim()).WaitForExit()
+            End Try
         End Using
     End Sub
 
